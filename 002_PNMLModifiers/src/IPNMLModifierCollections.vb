@@ -128,6 +128,25 @@ Namespace PNMLModifiers
       Sub Clear()
 #End Region
     End Interface
+
+    ''' <summary>
+    ''' Both halves in one: what PNMLIModifiers and PNMLEmbeddings implement.
+    ''' </summary>
+    Public Interface IPNMLIModifiers
+      Inherits IPNMLIModifiersRO, IPNMLIModifiersWO
+    End Interface
+
+    Public Interface IPNMLIModifiersCountable
+      Inherits IPNMLIModifiers, IPNMLIModifiersCountableRO
+    End Interface
+
+    Public Interface IPNMLEmbeddings
+      Inherits IPNMLEmbeddingsRO, IPNMLEmbeddingsWO
+    End Interface
+
+    Public Interface IPNMLEmbeddingsCountable
+      Inherits IPNMLEmbeddings, IPNMLEmbeddingsCountableRO
+    End Interface
 #End Region
 
 #Region " Predicates "

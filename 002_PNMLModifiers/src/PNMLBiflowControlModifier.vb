@@ -9,8 +9,8 @@ Namespace PNMLModifiers
         ''' <summary>
         ''' Each control modifier owns its two converters and reuses them on every call.
         ''' </summary>
-        Private _bi2oppositeModifier As New PNMLBiflowToOppositeModifier
-        Private _opposite2biModifier As New PNMLCombineToBiflow
+        Private _bi2oppositeModifier As IPNMLModifier = New PNMLBiflowToOppositeModifier
+        Private _opposite2biModifier As IPNMLModifier = New PNMLCombineToBiflow
 
         Private _biflowsAllowed As Boolean = True
         Private _oppositeFlowsAllowed As Boolean = True

@@ -58,7 +58,7 @@ Namespace PNMLModifiers
             result.Center = CType(page, PNMLNode).Center
             ' One shared vertical, non-compact stretcher pushes the whole net above and below the
             ' copies apart to make room for them.
-            Static honorAuxTransitions As New PNML1DStretcher(True, False)
+            Static honorAuxTransitions As IPNMLModifier = New PNML1DStretcher(True, False)
             honorAuxTransitions.Apply(result)
             Return result
         End Function

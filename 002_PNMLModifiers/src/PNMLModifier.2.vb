@@ -5,10 +5,10 @@ Namespace PNMLModifiers
     
     Public Class PNMLConnectHere : Inherits PNMLModifierWithPrimarySelector
 
-        Private _inflowModifier As PNMLConnectHereWithType
-        Private _outflowModifier As PNMLConnectHereWithType
-        Private _rModifier As PNMLConnectHereWithType
-        Private _uModifier As PNMLConnectHereWithType
+        Private _inflowModifier As IPNMLModifier
+        Private _outflowModifier As IPNMLModifier
+        Private _rModifier As IPNMLModifier
+        Private _uModifier As IPNMLModifier
 
         Public Sub New(ByVal primarySelector As PNMLNetElementProvider)
             MyBase.New(primarySelector)
@@ -75,6 +75,7 @@ Namespace PNMLModifiers
             If elem Is Nothing Or objOfInterest Is Nothing Then Return False
 
             If elem.Container IsNot objOfInterest.Container Then Return False
+            If elem Is objOfInterest Then Return False
             If Not TypeOf elem Is PNMLNode OrElse _
                 Not TypeOf objOfInterest Is PNMLNode Then
                 Return False

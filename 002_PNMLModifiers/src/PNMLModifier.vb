@@ -1011,6 +1011,13 @@ Namespace PNMLModifiers
     Partial Public Class PNMLWithDeselectedPrimaryModifier
         Inherits PNMLModifierWithPrimarySelector
 
+        Private ReadOnly _modifier As IPNMLModifier
+
+        Public Sub New(ByVal m As PNMLModifierWithPrimarySelector)
+            MyBase.New(AddressOf m.Primary)
+            _modifier = m
+        End Sub
+
 
         Protected ReadOnly Property modifier As IPNMLModifier
             Get

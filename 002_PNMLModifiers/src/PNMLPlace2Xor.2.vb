@@ -13,11 +13,9 @@ Public Class PNMLPlace2Xor
 	''' <summary>
 	''' Always applies, even to an empty selection.
 	''' </summary>
-	Protected Overrides Default ReadOnly Property applies(ByVal sel As IPNMLSelectionRO) As Boolean
-		Get
-			Return True
-		End Get
-	End Property
+	Protected Overrides Function applies(ByVal sel As IPNMLSelectionRO) As Boolean
+		Return True
+	End Function
 
 	Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
 		' The transformed copy is a separate document, and sel ends up empty.

@@ -33,7 +33,7 @@ Namespace PNMLModifiers
         ''' The connector reads Current for the element to connect, so _current must be set before
         ''' each Execute.
         ''' </summary>
-        Private _connector As PNMLAddedOrOriginal = New PNMLAddedOrOriginal(New PNMLConnectHere(AddressOf Current))
+        Private _connector As IPNMLModifier = New PNMLAddedOrOriginal(New PNMLConnectHere(AddressOf Current))
         Private Function Current() As PNMLNetElement
             Return _current
         End Function
@@ -201,7 +201,7 @@ Namespace PNMLModifiers
             Next arc
             ' A single Static instance is reused across all calls. It merges the copied arcs that
             ' coincide with arcs eater already had.
-            Static mas As PNMLMergeArcs = New PNMLMergeArcs
+            Static mas As IPNMLModifier = New PNMLMergeArcs
             mas.Apply(sel)
             ' food is deleted only after all its arcs have been copied.
             food.Delete()

@@ -30,7 +30,7 @@ Public Class PNMLTrivialPWorkflowWithToken
         sel.Add(source)
         sel.Add(sink)
 
-        sel.AddRange(PNML.Connecting.Connect(source, sink, "inflow"))
+        sel.AddRange(PNML.Connecting.Connect(source, sink, "outflow"))
 
         ' The token is added after connecting, so only the source is marked, with one token.
         source.Marking.Add(New PNML.PNMLTokenContent())

@@ -32,11 +32,11 @@ Public Class PNMLXor2And
         Dim net As PNML.PNMLNet = page.net
 
         ' Static, so both transforms are built once and reused on later calls.
-        Static splitterL2R As New PNMLLinearlyTransformCentered( _
+        Static splitterL2R As IPNMLModifier = New PNMLLinearlyTransformCentered( _
          PNMLLinearlyTransform.ScaleBy(New PointF(2.0F, 2.0F)))
         splitterL2R.Apply(net.ContentAsSelection())
 
-        Static splitterR2L As New PNMLLinearlyTransformCentered( _
+        Static splitterR2L As IPNMLModifier = New PNMLLinearlyTransformCentered( _
          PNMLLinearlyTransform.ScaleBy(New PointF(0.5F, 0.5F)))
         splitterR2L.Apply(net.ContentAsSelection())
 
@@ -80,7 +80,7 @@ Public Class PNMLXor2And
         AddHandler newSel.Removing, New PNML.PNMLObservableSelection.RemovingEventHandler(AddressOf sel.Remove)
 
         ' Static, so one subnet modifier is shared by every call.
-        Static mkSubnet As New PNMLChangeToSubnet()
+        Static mkSubnet As IPNMLModifier = New PNMLChangeToSubnet()
 
         Dim t As PNML.PNMLTransition
 

@@ -15,7 +15,7 @@ Namespace PNMLModifiers
         ''' Built once and shared by all instances. It runs the compact stretcher, restricted by
         ''' IsNode to nodes, through a per-element wrapper.
         ''' </summary>
-        Private Shared theModifier As PNMLEachElementAsSelModifier = _
+        Private Shared theModifier As IPNMLModifier = _
             New PNMLEachElementAsSelModifier( _
                         New PNMLSelectiveModifier( _
                         New PNMLCompactStretcher(), _
