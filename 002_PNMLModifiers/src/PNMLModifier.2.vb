@@ -75,7 +75,6 @@ Namespace PNMLModifiers
             If elem Is Nothing Or objOfInterest Is Nothing Then Return False
 
             If elem.Container IsNot objOfInterest.Container Then Return False
-            If elem Is objOfInterest Then Return False
             If Not TypeOf elem Is PNMLNode OrElse _
                 Not TypeOf objOfInterest Is PNMLNode Then
                 Return False

@@ -8,7 +8,7 @@ Namespace PNML
     ''' process.
     ''' </summary>
     Public Function CanConnect(ByVal place As PNMLRefOrPlace, ByVal other As PNMLNode, ByVal arcType As String) As Boolean
-      If place Is Nothing OrElse other Is Nothing OrElse place Is other OrElse place.Container IsNot other.Container Then Return False
+      If place Is Nothing OrElse other Is Nothing OrElse place.Container IsNot other.Container Then Return False
       Dim isStore As Boolean = PNMLTransPlaceArc.IsStoreType(arcType)
       If Not isStore AndAlso Not PNMLTransPlaceArc.IsChannelType(arcType) Then Return False
       If TypeOf other Is PNMLRefOrPlace Then
