@@ -37,6 +37,10 @@ Public Module Nets
     Return True
   End Function
 
+  Public Function Applies(ByVal m As IPNMLModifier, ByVal s As IPNMLSelectionRO) As Boolean
+    Return m.Applies(s)
+  End Function
+
   Public Function Count(Of T)(ByVal net As PNMLNet) As Integer
     Return CType(net.ContentAsSelection, PNMLSelection).OfType(Of T)().Count()
   End Function
