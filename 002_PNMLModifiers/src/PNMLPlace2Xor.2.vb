@@ -120,8 +120,8 @@ Public Class PNMLPlace2Xor
 						End If
 						newplace = New PNMLPlace(pL.IsStore, pL.IsCaseSensitive, arcmiddlepoint, pL.Dimension, result)
 						arc4XorPlace = New PNMLTransPlaceArc(PNMLTransPlaceArc.OppositeFullType(arc.FullType), [Xor], newplace)
-						arc4XorPlace.SetNrTokensConsumed(arc.NrTokensConsumed)
-						arc4XorPlace.SetNrTokensProduced(arc.NrTokensProduced)
+						arc4XorPlace.SetNrTokensConsumed(arc.NrTokensProduced)
+						arc4XorPlace.SetNrTokensProduced(arc.NrTokensConsumed)
 						' Remembered so that, when this arc is copied later, it ends at the new
 						' place instead of at the xor.
 						_arc2place.Of(arc) = newplace
