@@ -185,6 +185,17 @@ Namespace PNML.Collections
     End Function
   End Class
 
+  Friend Module Filling
+    ''' <summary>A new collection of type C holding items.</summary>
+    Friend Function Filled(Of T As Class, C As {PNMLSequence(Of T), New})(ByVal items As IEnumerable(Of T)) As C
+      Dim result As New C
+      For Each e As T In items
+        result.Add(e)
+      Next
+      Return result
+    End Function
+  End Module
+
   Public Class PNMLNetElements
     Inherits PNMLSequence(Of PNMLNetElement)
     Implements IPNMLNetElementsRO
@@ -237,11 +248,7 @@ Namespace PNML.Collections
     Implements IPNMLTransitionsCountableRO
 
     Public Function Clone() As PNMLTransitionSequence Implements IPNMLTransitionsRO.Clone
-      Dim result As New PNMLTransitions
-      For Each t As PNMLTransition In ToArray()
-        result.Add(t)
-      Next
-      Return result
+      Return Filled(Of PNMLTransition, PNMLTransitions)(ToArray())
     End Function
   End Class
 
@@ -253,11 +260,7 @@ Namespace PNML.Collections
     Inherits PNMLSequence(Of PNMLArc)
 
     Public Function Clone() As PNMLArcSequence
-      Dim result As New PNMLArcSequence
-      For Each a As PNMLArc In ToArray()
-        result.Add(a)
-      Next
-      Return result
+      Return Filled(Of PNMLArc, PNMLArcSequence)(ToArray())
     End Function
   End Class
 

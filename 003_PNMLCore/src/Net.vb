@@ -47,43 +47,26 @@ Namespace PNML
 
     Public ReadOnly Property place As IPNMLPlacesRO
       Get
-        Dim result As New PNMLPlaces
-        For Each p As PNMLPlace In ElementsOf(Of PNMLPlace)()
-          result.Add(p)
-        Next
-        Return result
+        Return Filled(Of PNMLPlace, PNMLPlaces)(ElementsOf(Of PNMLPlace)())
       End Get
     End Property
 
     Public ReadOnly Property trans As IPNMLTransitionsRO
       Get
-        Dim result As New PNMLTransitions
-        For Each t As PNMLTransition In ElementsOf(Of PNMLTransition)()
-          result.Add(t)
-        Next
-        Return result
+        Return Filled(Of PNMLTransition, PNMLTransitions)(ElementsOf(Of PNMLTransition)())
       End Get
     End Property
 
     Public ReadOnly Property refPlace As PNMLReferencePlaces
       Get
-        Dim result As New PNMLReferencePlaces
-        For Each r As PNMLReferencePlace In ElementsOf(Of PNMLReferencePlace)()
-          result.Add(r)
-        Next
-        Return result
+        Return Filled(Of PNMLReferencePlace, PNMLReferencePlaces)(ElementsOf(Of PNMLReferencePlace)())
       End Get
     End Property
 
     ''' <summary>The transitions of this net and of every net nested in its pages.</summary>
     Public Function AllTransitions() As PNMLTransitions
-      Dim result As New PNMLTransitions
-      For Each n As PNMLNet In AllNets()
-        For Each t As PNMLTransition In n.ElementsOf(Of PNMLTransition)()
-          result.Add(t)
-        Next
-      Next
-      Return result
+      Dim nets As PNMLNets = CType(AllNets(), PNMLNets)
+      Return Filled(Of PNMLTransition, PNMLTransitions)(nets.SelectMany(Function(n) n.ElementsOf(Of PNMLTransition)()))
     End Function
 
     ''' <summary>This net and every net nested below it.</summary>

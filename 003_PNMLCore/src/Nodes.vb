@@ -160,23 +160,19 @@ Namespace PNML
       Return Container.ElementsOf(Of PNMLArc)().Where(Function(a) a.Touches(Me))
     End Function
 
+    Friend Function connectingArcsOf() As IEnumerable(Of PNMLTransPlaceArc)
+      Return arcs().OfType(Of PNMLTransPlaceArc)()
+    End Function
+
     Public ReadOnly Property ConnectingArcs As IPNMLTransPlaceArcsRO
       Get
-        Dim result As New PNMLTransPlaceArcs
-        For Each a As PNMLTransPlaceArc In arcs().OfType(Of PNMLTransPlaceArc)()
-          result.Add(a)
-        Next
-        Return result
+        Return Filled(Of PNMLTransPlaceArc, PNMLTransPlaceArcs)(connectingArcsOf())
       End Get
     End Property
 
     Public ReadOnly Property ConnectingArcsWithVirtual As PNMLArcSequence
       Get
-        Dim result As New PNMLArcSequence
-        For Each a As PNMLArc In arcs()
-          result.Add(a)
-        Next
-        Return result
+        Return Filled(Of PNMLArc, PNMLArcSequence)(arcs())
       End Get
     End Property
 
@@ -233,21 +229,13 @@ Namespace PNML
 
     Public ReadOnly Property AdjacentSubnets As PNMLPages
       Get
-        Dim result As New PNMLPages
-        For Each a As PNMLPagePlaceArc In ConnectingVirtualArcs
-          result.Add(CType(a.processNode, PNMLPage))
-        Next
-        Return result
+        Return Filled(Of PNMLPage, PNMLPages)(ConnectingVirtualArcs.Select(Function(a) CType(a.processNode, PNMLPage)))
       End Get
     End Property
 
     Public ReadOnly Property AdjacentTransitions As PNMLTransitions
       Get
-        Dim result As New PNMLTransitions
-        For Each a As PNMLTransPlaceArc In ConnectingArcs
-          result.Add(a.transNode)
-        Next
-        Return result
+        Return transitionsWhere(Function(a) True)
       End Get
     End Property
 
@@ -259,25 +247,13 @@ Namespace PNML
     ''' <summary>Own arcs, and those of the reference places that stand for this node.</summary>
     Public ReadOnly Property ConnectingArcsInclRefs As PNMLTransPlaceArcs
       Get
-        Dim result As New PNMLTransPlaceArcs
-        For Each a As PNMLTransPlaceArc In ConnectingArcs
-          result.Add(a)
-        Next
-        For Each v As PNMLPagePlaceArc In ConnectingVirtualArcs
-          For Each a As PNMLTransPlaceArc In v.Pin.ConnectingArcsInclRefs
-            result.Add(a)
-          Next
-        Next
-        Return result
+        Dim viaPins = ConnectingVirtualArcs.SelectMany(Function(v) v.Pin.ConnectingArcsInclRefs)
+        Return Filled(Of PNMLTransPlaceArc, PNMLTransPlaceArcs)(connectingArcsOf().Concat(viaPins))
       End Get
     End Property
 
     Private Function transitionsWhere(ByVal take As Func(Of PNMLTransPlaceArc, Boolean)) As PNMLTransitions
-      Dim result As New PNMLTransitions
-      For Each a As PNMLTransPlaceArc In ConnectingArcs
-        If take(a) Then result.Add(a.transNode)
-      Next
-      Return result
+      Return Filled(Of PNMLTransition, PNMLTransitions)(connectingArcsOf().Where(take).Select(Function(a) a.transNode))
     End Function
 
     ''' <summary>The transitions putting tokens into this node.</summary>
@@ -349,20 +325,12 @@ Namespace PNML
       End Get
     End Property
 
-    Private Function arcsWhere(ByVal take As Func(Of PNMLArc, Boolean)) As PNMLTransPlaceArcs
-      Dim result As New PNMLTransPlaceArcs
-      For Each a As PNMLTransPlaceArc In ConnectingArcs
-        If take(a) Then result.Add(a)
-      Next
-      Return result
+    Private Function arcsWhere(ByVal take As Func(Of PNMLTransPlaceArc, Boolean)) As PNMLTransPlaceArcs
+      Return Filled(Of PNMLTransPlaceArc, PNMLTransPlaceArcs)(connectingArcsOf().Where(take))
     End Function
 
     Private Function arcsWithVirtualWhere(ByVal take As Func(Of PNMLArc, Boolean)) As PNMLArcSequence
-      Dim result As New PNMLArcSequence
-      For Each a As PNMLArc In ConnectingArcsWithVirtual
-        If take(a) Then result.Add(a)
-      Next
-      Return result
+      Return Filled(Of PNMLArc, PNMLArcSequence)(ConnectingArcsWithVirtual.Where(take))
     End Function
 
     ''' <summary>Arcs bringing tokens in.</summary>
@@ -524,20 +492,12 @@ Namespace PNML
     ''' <summary>Arcs putting tokens into places.</summary>
     Public ReadOnly Property OutputArcs As PNMLTransPlaceArcs
       Get
-        Dim result As New PNMLTransPlaceArcs
-        For Each a As PNMLTransPlaceArc In ConnectingArcs
-          If a.NrTokensProduced > 0 Then result.Add(a)
-        Next
-        Return result
+        Return Filled(Of PNMLTransPlaceArc, PNMLTransPlaceArcs)(connectingArcsOf().Where(Function(a) a.NrTokensProduced > 0))
       End Get
     End Property
 
     Private Function placesWhere(ByVal take As Func(Of PNMLTransPlaceArc, Boolean)) As PNMLSequence(Of PNMLRefOrPlace)
-      Dim result As New PNMLSequence(Of PNMLRefOrPlace)
-      For Each a As PNMLTransPlaceArc In ConnectingArcs
-        If take(a) Then result.Add(a.placeNode)
-      Next
-      Return result
+      Return New PNMLSequence(Of PNMLRefOrPlace)(connectingArcsOf().Where(take).Select(Function(a) a.placeNode))
     End Function
 
     ''' <summary>The places this transition takes tokens from.</summary>

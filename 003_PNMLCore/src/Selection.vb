@@ -89,9 +89,7 @@ Namespace PNML
 
     Private Function selectionOf(ByVal items As IEnumerable(Of PNMLNetElement)) As PNMLSelection
       Dim result As New PNMLSelection(_net)
-      For Each e As PNMLNetElement In items
-        result.Add(e)
-      Next
+      result.AddRange(New PNMLNetElements(items))
       Return result
     End Function
 
@@ -107,21 +105,13 @@ Namespace PNML
 
     Public ReadOnly Property Places As PNMLPlaces Implements IPNMLSelectionRO.Places
       Get
-        Dim result As New PNMLPlaces
-        For Each p As PNMLPlace In elements().OfType(Of PNMLPlace)()
-          result.Add(p)
-        Next
-        Return result
+        Return Filled(Of PNMLPlace, PNMLPlaces)(elements().OfType(Of PNMLPlace)())
       End Get
     End Property
 
     Public ReadOnly Property Transitions As IPNMLTransitionsRO Implements IPNMLSelectionRO.Transitions
       Get
-        Dim result As New PNMLTransitions
-        For Each t As PNMLTransition In elements().OfType(Of PNMLTransition)()
-          result.Add(t)
-        Next
-        Return result
+        Return Filled(Of PNMLTransition, PNMLTransitions)(elements().OfType(Of PNMLTransition)())
       End Get
     End Property
 
@@ -133,11 +123,7 @@ Namespace PNML
 
     Public ReadOnly Property Arcs As IPNMLTransPlaceArcsRO Implements IPNMLSelectionRO.Arcs
       Get
-        Dim result As New PNMLTransPlaceArcs
-        For Each a As PNMLTransPlaceArc In elements().OfType(Of PNMLTransPlaceArc)()
-          result.Add(a)
-        Next
-        Return result
+        Return Filled(Of PNMLTransPlaceArc, PNMLTransPlaceArcs)(elements().OfType(Of PNMLTransPlaceArc)())
       End Get
     End Property
 
@@ -149,11 +135,7 @@ Namespace PNML
 
     Public ReadOnly Property ArcsWithVirtual As PNMLArcSequence Implements IPNMLSelectionRO.ArcsWithVirtual
       Get
-        Dim result As New PNMLArcSequence
-        For Each a As PNMLArc In elements().OfType(Of PNMLArc)()
-          result.Add(a)
-        Next
-        Return result
+        Return Filled(Of PNMLArc, PNMLArcSequence)(elements().OfType(Of PNMLArc)())
       End Get
     End Property
 
