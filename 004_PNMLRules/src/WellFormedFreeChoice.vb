@@ -119,12 +119,13 @@ Namespace wellformedfreechoice
         a(i, n + m) = New Fraction(sign * target(i))
         basis(i) = n + i
       Next
-      ' The last row: the sum of the artificial variables as a function of the non-basic ones.
+      ' The last row: the sum w of the artificial variables as w = w0 + Σ cⱼ xⱼ over the
+      ' non-basic ones, kept as the cⱼ and -w0 so that a pivot updates it like any other row.
       For j As Integer = 0 To n + m
         a(m, j) = Fraction.Zero
         If j < n OrElse j = n + m Then
           For i As Integer = 0 To m - 1
-            a(m, j) = a(m, j) + If(j = n + m, a(i, j), -a(i, j))
+            a(m, j) = a(m, j) - a(i, j)
           Next
         End If
       Next
