@@ -7,7 +7,6 @@ using PNMLProperties;
 using PNMLReductions.Berthelot;
 using PNMLReductions.Murata;
 using PNMLSynthesis;
-using PNMLSynthesis.Murata;
 using PNMLWorkflow;
 using wellformedfreechoice;
 
@@ -169,9 +168,9 @@ namespace PNMLManagers
             AddCommand("Place Loop Addition", new PNMLPlaceLoopAddition());
             // Each element is expanded as its own selection and then stretched along one axis to
             // make room.
-            AddCommand("Place Expansion", new PNMLEachElementAsSelModifier(new PNMLSequentialModifier(new IPNMLModifier[] {new ExpansionOfSeriesPlaces(g), new PNML1DStretcher(false, true)})));
-            AddCommand("Transition Expansion", new PNMLEachElementAsSelModifier(new PNMLSequentialModifier(new IPNMLModifier[] {new ExpansionOfSeriesTransitions(g), new PNML1DStretcher(false, true)})));
-            AddCommand("Duplicate Node", new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLDuplicateNode(), new PNMLCompactStretcher()}));
+            AddCommand("Place Expansion", new PNMLEachElementAsSelModifier(new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLTransitionInterjection(), new PNML1DStretcher(false, true)})));
+            AddCommand("Transition Expansion", new PNMLEachElementAsSelModifier(new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLPlaceInterjection(), new PNML1DStretcher(false, true)})));
+            AddCommand("Duplicate Node", new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLDuplicate(), new PNMLCompactStretcher()}));
             AddCommand("Well Formed Free Choice reduction", new WellFormedFreeChoiceReduction());
             AddCommand("WorkflowReduction", new PNMLWorkflowReduction());
             AddCommand("AllWorkflowReduced", new PNMLWorkflowReduceAll());

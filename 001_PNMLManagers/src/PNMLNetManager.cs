@@ -70,7 +70,7 @@ namespace PNMLManagers
                 {
                     return false;
                 }
-                return ((IPNMLModifier) _commands[name]).get_Applies(sel);
+                return ((IPNMLModifier) _commands[name]).Applies(sel);
             }
         }
 
@@ -96,7 +96,7 @@ namespace PNMLManagers
             {
                 return false;
             }
-            return ((IPNMLProperty) _properties[name]).get_Applies(sel);
+            return ((IPNMLProperty) _properties[name]).Applies(sel);
         }
     }
 }
