@@ -21,14 +21,8 @@ Namespace PNMLReductions.Berthelot
   Public Class IdenticalTransition
     Inherits PNMLReductionRule
 
-    Friend Overrides Iterator Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
-      Dim transitions = view.Transitions()
-      For i As Integer = 0 To transitions.Count - 1
-        For j As Integer = i + 1 To transitions.Count - 1
-          If FlowView.Pre(transitions(i)).SetEquals(FlowView.Pre(transitions(j))) AndAlso
-             FlowView.Post(transitions(i)).SetEquals(FlowView.Post(transitions(j))) Then Yield New PNMLNode() {transitions(i), transitions(j)}
-        Next
-      Next
+    Friend Overrides Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
+      Return FlowView.Twins(view.Transitions())
     End Function
 
     Friend Overrides Sub Perform(ByVal instance As PNMLNode())

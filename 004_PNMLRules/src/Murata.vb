@@ -69,17 +69,8 @@ Namespace PNMLReductions.Murata
   Public Class FusionOfParallelPlaces
     Inherits PNMLReductionRule
 
-    Friend Overrides Iterator Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
-      Dim places = view.Places()
-      For i As Integer = 0 To places.Count - 1
-        Dim pre = FlowView.Pre(places(i))
-        Dim post = FlowView.Post(places(i))
-        If pre.Count <> 1 OrElse post.Count <> 1 Then Continue For
-        For j As Integer = i + 1 To places.Count - 1
-          If FlowView.Pre(places(j)).SetEquals(pre) AndAlso FlowView.Post(places(j)).SetEquals(post) _
-             AndAlso view.Has(pre.Single(), post.Single()) Then Yield New PNMLNode() {places(i), places(j), pre.Single(), post.Single()}
-        Next
-      Next
+    Friend Overrides Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
+      Return view.Parallel(view.Places())
     End Function
 
     Friend Overrides Function FusedPlaces(ByVal instance As PNMLNode()) As PNMLNode()
@@ -97,17 +88,8 @@ Namespace PNMLReductions.Murata
   Public Class FusionOfParallelTransitions
     Inherits PNMLReductionRule
 
-    Friend Overrides Iterator Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
-      Dim transitions = view.Transitions()
-      For i As Integer = 0 To transitions.Count - 1
-        Dim pre = FlowView.Pre(transitions(i))
-        Dim post = FlowView.Post(transitions(i))
-        If pre.Count <> 1 OrElse post.Count <> 1 Then Continue For
-        For j As Integer = i + 1 To transitions.Count - 1
-          If FlowView.Pre(transitions(j)).SetEquals(pre) AndAlso FlowView.Post(transitions(j)).SetEquals(post) _
-             AndAlso view.Has(pre.Single(), post.Single()) Then Yield New PNMLNode() {transitions(i), transitions(j), pre.Single(), post.Single()}
-        Next
-      Next
+    Friend Overrides Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
+      Return view.Parallel(view.Transitions())
     End Function
 
     Friend Overrides Sub Perform(ByVal instance As PNMLNode())

@@ -68,6 +68,26 @@ Namespace PNMLReductions
       Return result
     End Function
 
+    ''' <summary>Each pair of the nodes, in their order, with the same preset and the same postset.</summary>
+    Public Shared Iterator Function Twins(Of T As PNMLNode)(ByVal nodes As List(Of T)) As IEnumerable(Of PNMLNode())
+      For i As Integer = 0 To nodes.Count - 1
+        Dim pre = FlowView.Pre(nodes(i))
+        Dim post = FlowView.Post(nodes(i))
+        For j As Integer = i + 1 To nodes.Count - 1
+          If FlowView.Pre(nodes(j)).SetEquals(pre) AndAlso FlowView.Post(nodes(j)).SetEquals(post) Then Yield New PNMLNode() {nodes(i), nodes(j)}
+        Next
+      Next
+    End Function
+
+    ''' <summary>Twins with one node before and one after them, all four in the view.</summary>
+    Public Iterator Function Parallel(Of T As PNMLNode)(ByVal nodes As List(Of T)) As IEnumerable(Of PNMLNode())
+      For Each pair In Twins(nodes)
+        Dim pre = FlowView.Pre(pair(0))
+        Dim post = FlowView.Post(pair(0))
+        If pre.Count = 1 AndAlso post.Count = 1 AndAlso Has(pre.Single(), post.Single()) Then Yield {pair(0), pair(1), pre.Single(), post.Single()}
+      Next
+    End Function
+
     Public Shared Function IsExactly(ByVal nodes As HashSet(Of PNMLNode), ByVal ParamArray members As PNMLNode()) As Boolean
       Return nodes.SetEquals(members)
     End Function
