@@ -211,10 +211,6 @@ Namespace PNML
       Next
       Return shift
     End Function
-
-    Protected Sub copyNodeTo(ByVal copy As PNMLNode, ByVal map As PNMLNetElementBijection)
-      copyTextTo(copy, map)
-    End Sub
   End Class
 
   Public MustInherit Class PNMLRefOrPlace
@@ -364,7 +360,7 @@ Namespace PNML
       For Each t As PNMLTokenContent In Marking
         copy.Marking.Add(New PNMLTokenContent)
       Next
-      copyNodeTo(copy, map)
+      copyTextTo(copy, map)
     End Sub
   End Class
 
@@ -426,7 +422,7 @@ Namespace PNML
       Else
         copy = New PNMLPlace(MyPlace.IsStore, MyPlace.IsCaseSensitive, Center, Dimension, target)
       End If
-      copyNodeTo(copy, map)
+      copyTextTo(copy, map)
     End Sub
   End Class
 
@@ -521,7 +517,7 @@ Namespace PNML
       For Each r As PNMLRole In _roles
         copy.AddRole(r)
       Next
-      copyNodeTo(copy, map)
+      copyTextTo(copy, map)
     End Sub
   End Class
 
@@ -556,7 +552,7 @@ Namespace PNML
 
     ''' <summary>Copies the page without its content.</summary>
     Public Overrides Sub CopyToUsing(ByVal target As PNMLNet, ByVal map As PNMLNetElementBijection)
-      copyNodeTo(New PNMLPage(Center, Dimension, target) With {.IsPlaceXor = IsPlaceXor}, map)
+      copyTextTo(New PNMLPage(Center, Dimension, target) With {.IsPlaceXor = IsPlaceXor}, map)
     End Sub
   End Class
 
