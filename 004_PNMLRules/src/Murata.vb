@@ -104,13 +104,8 @@ Namespace PNMLReductions.Murata
   Public Class EliminationOfSelfLoopPlaces
     Inherits PNMLReductionRule
 
-    Friend Overrides Iterator Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
-      For Each p In view.Places()
-        Dim pre = FlowView.Pre(p)
-        If pre.Count <> 1 OrElse Not FlowView.Post(p).SetEquals(pre) OrElse p.Marking.IsEmpty() Then Continue For
-        Dim t = pre.Single()
-        If FlowView.Pre(t).Union(FlowView.Post(t)).Count() > 1 AndAlso view.Has(t) Then Yield New PNMLNode() {p, t}
-      Next
+    Friend Overrides Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
+      Return view.SelfLoops(view.Places()).Where(Function(i) Not DirectCast(i(0), PNMLPlace).Marking.IsEmpty())
     End Function
 
     Friend Overrides Sub Perform(ByVal instance As PNMLNode())
@@ -125,13 +120,8 @@ Namespace PNMLReductions.Murata
   Public Class EliminationOfSelfLoopTransitions
     Inherits PNMLReductionRule
 
-    Friend Overrides Iterator Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
-      For Each t In view.Transitions()
-        Dim pre = FlowView.Pre(t)
-        If pre.Count <> 1 OrElse Not FlowView.Post(t).SetEquals(pre) Then Continue For
-        Dim p = pre.Single()
-        If FlowView.Pre(p).Union(FlowView.Post(p)).Count() > 1 AndAlso view.Has(p) Then Yield New PNMLNode() {t, p}
-      Next
+    Friend Overrides Function Instances(ByVal view As FlowView) As IEnumerable(Of PNMLNode())
+      Return view.SelfLoops(view.Transitions())
     End Function
 
     Friend Overrides Sub Perform(ByVal instance As PNMLNode())

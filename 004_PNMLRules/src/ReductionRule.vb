@@ -88,6 +88,19 @@ Namespace PNMLReductions
       Next
     End Function
 
+    ''' <summary>
+    ''' Each x of the nodes with •x = x• = {y}, where y is in the view and has another neighbour:
+    ''' {x, y}.
+    ''' </summary>
+    Public Iterator Function SelfLoops(Of T As PNMLNode)(ByVal nodes As List(Of T)) As IEnumerable(Of PNMLNode())
+      For Each x In nodes
+        Dim pre = FlowView.Pre(x)
+        If pre.Count <> 1 OrElse Not FlowView.Post(x).SetEquals(pre) Then Continue For
+        Dim y = pre.Single()
+        If FlowView.Pre(y).Union(FlowView.Post(y)).Count() > 1 AndAlso Has(y) Then Yield New PNMLNode() {x, y}
+      Next
+    End Function
+
     Public Shared Function IsExactly(ByVal nodes As HashSet(Of PNMLNode), ByVal ParamArray members As PNMLNode()) As Boolean
       Return nodes.SetEquals(members)
     End Function
