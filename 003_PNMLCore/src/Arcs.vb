@@ -340,15 +340,17 @@ Namespace PNML
 
     Public Overrides ReadOnly Property NrTokensConsumed As Integer
       Get
-        If pinArcs.IsEmpty() Then Return MyBase.NrTokensConsumed
-        Return pinArcs.Max(Function(a) a.NrTokensConsumed)
+        Dim arcs As PNMLTransPlaceArcs = pinArcs
+        If arcs.IsEmpty() Then Return MyBase.NrTokensConsumed
+        Return arcs.Max(Function(a) a.NrTokensConsumed)
       End Get
     End Property
 
     Public Overrides ReadOnly Property NrTokensProduced As Integer
       Get
-        If pinArcs.IsEmpty() Then Return MyBase.NrTokensProduced
-        Return pinArcs.Max(Function(a) a.NrTokensProduced)
+        Dim arcs As PNMLTransPlaceArcs = pinArcs
+        If arcs.IsEmpty() Then Return MyBase.NrTokensProduced
+        Return arcs.Max(Function(a) a.NrTokensProduced)
       End Get
     End Property
 
