@@ -4,7 +4,8 @@ Imports PNMLReductions.Murata
 Namespace PNMLWorkflow
   ''' <summary>
   ''' On a workflow net that is not yet i → t → o, performs one instance of a Murata rule that does
-  ''' not fuse i with o.
+  ''' not fuse i with o and leaves a workflow net: a place fused with i has no other input, one fused
+  ''' with o no other output.
   ''' </summary>
   Public Class PNMLWorkflowReduction
     Inherits PNMLModifier
@@ -45,8 +46,11 @@ Namespace PNMLWorkflow
       Dim view As New FlowView(sel)
       For Each rule In murata
         For Each instance In rule.Instances(view)
-          Dim fused = rule.FusedPlaces(instance)
-          If fused Is Nothing OrElse Not (fused.Contains(io(0)) AndAlso fused.Contains(io(1))) Then
+          Dim fused = If(rule.FusedPlaces(instance), {})
+          Dim inside As Func(Of PNMLNode, Boolean) = AddressOf instance.Contains
+          If Not (fused.Contains(io(0)) AndAlso fused.Contains(io(1))) AndAlso
+             (Not fused.Contains(io(0)) OrElse fused.All(Function(f) FlowView.Pre(f).All(inside))) AndAlso
+             (Not fused.Contains(io(1)) OrElse fused.All(Function(f) FlowView.Post(f).All(inside))) Then
             Return New KeyValuePair(Of PNMLReductionRule, PNMLNode())(rule, instance)
           End If
         Next

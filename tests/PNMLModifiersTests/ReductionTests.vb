@@ -157,6 +157,18 @@ Public Class ReductionTests
   End Sub
 
   <Fact>
+  Public Sub WorkflowReductionKeepsAWorkflowNetSoARedoLoopEndsAsSourceTransitionSink()
+    Dim n As New NetOf("pi>t1", "t1>p", "p>t2", "t2>po")
+    Dim r = Trans(n.Net, 300, 200)
+    Dim redo As New PNMLTransPlaceArc("biflow", r, CType(n("p"), PNMLPlace))
+    Assert.True(Run(New PNMLWorkflowReduceAll(), All(n.Net)))
+    Assert.Equal(3, n.Net.Nodes.Count())
+    Dim t = CType(n.Net.trans.One, PNMLTransition)
+    Assert.Same(n("pi"), t.Preset.One)
+    Assert.Same(n("po"), t.Postset.One)
+  End Sub
+
+  <Fact>
   Public Sub WorkflowReductionRefusesNetsThatAreNotWorkflowNets()
     Dim twoSources As New NetOf("pi>t", "pj>t", "t>pm", "pm>u", "u>po")
     Assert.False(Applies(New PNMLWorkflowReduction(), All(twoSources.Net)))
