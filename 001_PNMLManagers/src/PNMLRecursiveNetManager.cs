@@ -21,8 +21,8 @@ namespace PNMLManagers
         }
 
         /// <summary>
-        /// True if the command applies to any net nested in a selected page, or else to the whole
-        /// content of the selection's net, not just the selection itself.
+        /// True if the command applies to any net nested in a selected page, or else to the
+        /// selection itself, the two that Apply runs it on.
         /// </summary>
         public override bool this[string name, IPNMLSelection sel]
         {
@@ -47,7 +47,7 @@ namespace PNMLManagers
                         }
                     }
                 }
-                return _mgr[name, sel.Net.ContentAsSelection];
+                return _mgr[name, sel];
             }
         }
 

@@ -358,5 +358,7 @@ public class EditorTests
         Assert.Equal(1, inner.Marking.Count());
         Assert.Equal(0, outer.Marking.Count());
         Assert.False(new PNMLRecursiveNetManager(null)["add token", Sel(net, page)]);
+        // Without pages it answers for the selection that Apply gets, not for the rest of the net.
+        Assert.False(recursive["add token", Sel(net, Trans(net, 400, 300))]);
     }
 }
