@@ -75,8 +75,8 @@ Public Class PNML1DStretcher
             ' This is negative only when the upper group reaches into the margined box. Top 100
             ' and group Bottom 120 give d = -20, a 20-pixel shift up.
             d = Math.Min(0, diameter.Top - shiftAboveOrLeft.BoundingBox.Bottom)
-            ' A nonzero Integer converts to True.
-            If d Then
+            ' A nonzero Integer converts to True. An empty group has no box and stays.
+            If d AndAlso shiftAboveOrLeft.HasPosition Then
                 bChanged = True
                 If reallyDoIt Then
                     shiftAboveOrLeft.Offset(New Point(0, d))
@@ -85,7 +85,7 @@ Public Class PNML1DStretcher
             ' This is positive only on overlap. Bottom 200 and group Top 180 push the lower group
             ' 20 pixels down.
             d = Math.Max(0, diameter.Bottom - shiftBelowOrRight.BoundingBox.Top)
-            If d Then
+            If d AndAlso shiftBelowOrRight.HasPosition Then
                 bChanged = True
                 If reallyDoIt Then
                     shiftBelowOrRight.Offset(New Point(0, d))
@@ -93,14 +93,14 @@ Public Class PNML1DStretcher
             End If
         Else
             d = Math.Min(0, diameter.Left - shiftAboveOrLeft.BoundingBox.Right)
-            If d Then
+            If d AndAlso shiftAboveOrLeft.HasPosition Then
                 bChanged = True
                 If reallyDoIt Then
                     shiftAboveOrLeft.Offset(New Point(d, 0))
                 End If
             End If
             d = Math.Max(0, diameter.Right - shiftBelowOrRight.BoundingBox.Left)
-            If d Then
+            If d AndAlso shiftBelowOrRight.HasPosition Then
                 bChanged = True
                 If reallyDoIt Then
                     shiftBelowOrRight.Offset(New Point(d, 0))

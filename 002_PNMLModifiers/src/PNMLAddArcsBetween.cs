@@ -4,7 +4,7 @@ using PNML.Collections;
 namespace PNMLModifiers
 {
     /// <summary>
-    /// Extends the selection with arcs that join selected nodes to nodes outside it.
+    /// Extends the selection with arcs that join two selected nodes.
     /// </summary>
     public class PNMLAddArcsBetween : PNMLModifier
     {
@@ -13,7 +13,7 @@ namespace PNMLModifiers
                 foreach (PNMLArc un in n.ConnectingArcs)
             {
                 foreach (PNMLNode other in new PNMLNode[] {un.sourceNode,un.targetNode} )
-                    if (n != other && !sel.Contains(other)) return true;
+                    if (n != other && sel.Contains(other) && !sel.Contains(un)) return true;
             }
             return false;
         }
@@ -23,7 +23,7 @@ namespace PNMLModifiers
                 foreach (PNMLArc connArc in n.ConnectingArcs)
                 {
                     foreach (PNMLNode other in new PNMLNode[] {connArc.sourceNode,connArc.targetNode} )
-                        if (n != other && !sel.Contains(other)) sel.Add(connArc);
+                        if (n != other && sel.Contains(other)) sel.Add(connArc);
                 }
         }
     }

@@ -7,19 +7,19 @@ Namespace PNMLModifiers
 Public Class PNMLCombineToBiflow
 	Inherits PNMLModifier
 	''' <summary>
-	''' Keeps the first arc seen for each transition; later arcs on that transition are compared
-	''' only with that first one.
+	''' Keeps the first arc seen for each transition and place; later arcs between the two are
+	''' compared only with that first one.
 	''' </summary>
 	Protected Overrides Default ReadOnly Property applies(ByVal sel As IPNMLSelectionRO) As Boolean
 		Get
-			Dim NEM As New PNMLNetElementMapping
+			Dim NEM As New Dictionary(Of Object, PNMLTransPlaceArc)
 			For Each NE As PNMLNetElement In sel.Clone
 				If TypeOf NE Is PNMLTransPlaceArc Then
 					Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
-					If NEM.Of(arc.transNode) Is Nothing Then
-						NEM.Of(arc.transNode) = arc
+					If Not NEM.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
+						NEM(Tuple.Create(arc.transNode, arc.placeNode)) = arc
 					Else
-						Dim arc2 As PNMLTransPlaceArc = DirectCast(NEM.Of(arc.transNode), PNMLTransPlaceArc)
+						Dim arc2 As PNMLTransPlaceArc = NEM(Tuple.Create(arc.transNode, arc.placeNode))
 						If canSwallow(arc2, arc) Then Return True
 					End If
 				End If
@@ -27,15 +27,15 @@ Public Class PNMLCombineToBiflow
 		End Get
 	End Property
 	Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
-		Dim NEM As New PNMLNetElementMapping
+		Dim NEM As New Dictionary(Of Object, PNMLTransPlaceArc)
 		' Loops over a clone because arcs are removed from sel and deleted inside the loop.
 		For Each NE As PNMLNetElement In sel.Clone
 			If TypeOf NE Is PNMLTransPlaceArc Then
 				Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
-				If NEM.Of(arc.transNode) Is Nothing Then
-					NEM.Of(arc.transNode) = arc
+				If Not NEM.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
+					NEM(Tuple.Create(arc.transNode, arc.placeNode)) = arc
 				Else
-					Dim arc2 As PNMLTransPlaceArc = DirectCast(NEM.Of(arc.transNode), PNMLTransPlaceArc)
+					Dim arc2 As PNMLTransPlaceArc = NEM(Tuple.Create(arc.transNode, arc.placeNode))
 					If canSwallow(arc2, arc) Then
 						' Removed from sel before swallow deletes it.
 						sel.Remove(arc)

@@ -11,17 +11,17 @@ namespace PNMLModifiers
 	{
 		public override bool Applies( IPNMLSelectionRO sel )
 		{
-		    PNMLNetElementMapping tran2Arc = new PNMLNetElementMapping();       
+		    var tran2Arc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
 			foreach (PNMLNetElement ne in sel.Clone())
 			{
 				if (!(ne is PNMLTransPlaceArc)) continue;
 				PNMLTransPlaceArc tpa = (PNMLTransPlaceArc)ne;
-				// The first arc seen for each transition is the one that absorbs later matches.
-				// The mapping is keyed by transition only.
-				if (tran2Arc.Of( tpa.transNode ) == null)  tran2Arc.SetOf( tpa.transNode, tpa );
+				// The first arc seen for each transition and place is the one that absorbs later
+				// matches.
+				if (!tran2Arc.ContainsKey( System.Tuple.Create( tpa.transNode, tpa.placeNode ) )) tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = (PNMLTransPlaceArc)tran2Arc.Of( tpa.transNode );
+    				PNMLTransPlaceArc arc = tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )];
 				    if (canSwallow(arc, tpa)) return true;
 				}
 			}
@@ -30,15 +30,15 @@ namespace PNMLModifiers
 		
 		public override void Apply (IPNMLSelection sel)
 		{
-		    PNMLNetElementMapping tran2Arc = new PNMLNetElementMapping();       
+		    var tran2Arc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
 			foreach (PNMLNetElement ne in sel.Clone())
 			{
 				if (!(ne is PNMLTransPlaceArc)) continue;
 				PNMLTransPlaceArc tpa = (PNMLTransPlaceArc)ne;
-				if (tran2Arc.Of( tpa.transNode ) == null) tran2Arc.SetOf( tpa.transNode, tpa );
+				if (!tran2Arc.ContainsKey( System.Tuple.Create( tpa.transNode, tpa.placeNode ) )) tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = (PNMLTransPlaceArc)tran2Arc.Of( tpa.transNode );
+    				PNMLTransPlaceArc arc = tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )];
 				    if (canSwallow(arc, tpa))
 				    {
 				        // The absorbed arc leaves the selection before it is deleted, which is why

@@ -6,20 +6,21 @@ Namespace PNMLModifiers
   Public Class PNMLCombineToBiflow
     Inherits PNMLModifier
     ''' <summary>
-    ''' The first arc seen for each transition is the anchor. Later arcs on that transition are
-    ''' compared only with the anchor, never with each other.
+    ''' The first arc seen for each transition and place is the anchor. Later arcs between the
+    ''' same two nodes are compared only with the anchor, never with each other.
     ''' </summary>
     Protected Overrides Function applies(ByVal sel As IPNMLSelectionRO) As Boolean
-      Dim arcOfTrans = New PNMLNetElementMapping
+      Dim arcOfTrans = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
       ' A clone is iterated because apply removes arcs from the selection.
       For Each r In sel.Clone
         If TypeOf r Is PNMLTransPlaceArc Then
           Dim arc = DirectCast(r, PNMLTransPlaceArc)
-          If arcOfTrans.Of(arc.transNode) Is Nothing Then
-            arcOfTrans.SetOf(arc.transNode, arc)
+          Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+          If Not arcOfTrans.ContainsKey(ends) Then
+            arcOfTrans(ends) = arc
             Continue For
           End If
-          Dim arc1 = DirectCast(arcOfTrans.Of(arc.transNode), PNMLTransPlaceArc)
+          Dim arc1 = arcOfTrans(ends)
           If canSwallow(arc1, arc) Then Return True
         End If
       Next
@@ -27,15 +28,16 @@ Namespace PNMLModifiers
     End Function
 
     Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
-      Dim arcOfTrans = New PNMLNetElementMapping
+      Dim arcOfTrans = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
       For Each r In sel.Clone
         If TypeOf r Is PNMLTransPlaceArc Then
           Dim arc = DirectCast(r, PNMLTransPlaceArc)
-          If arcOfTrans.Of(arc.transNode) Is Nothing Then
-            arcOfTrans.SetOf(arc.transNode, arc)
+          Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+          If Not arcOfTrans.ContainsKey(ends) Then
+            arcOfTrans(ends) = arc
             Continue For
           End If
-          Dim arc1 = DirectCast(arcOfTrans.Of(arc.transNode), PNMLTransPlaceArc)
+          Dim arc1 = arcOfTrans(ends)
           If canSwallow(arc1, arc) Then
             ' Removed from the selection before it is deleted.
             sel.Remove(arc)

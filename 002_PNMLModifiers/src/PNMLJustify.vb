@@ -172,7 +172,7 @@ Namespace PNMLModifiers
                     Else
                         Dim source As Point = arc.SourceAdjacentPoint
                         source.Offset(shiftRoundRectXYs.X, shiftRoundRectXYs.Y)
-                        arc.SourceAdjacentPoint = Grid.Snapped(arc.SourceAdjacentPoint)
+                        arc.SourceAdjacentPoint = Grid.Snapped(source)
                     End If
                 End If
                 If arc.targetNode Is node Then
@@ -181,7 +181,7 @@ Namespace PNMLModifiers
                     Else
                         Dim target As Point = arc.TargetAdjacentPoint
                         target.Offset(shiftRoundRectXYs.X, shiftRoundRectXYs.Y)
-                        arc.TargetAdjacentPoint = Grid.Snapped(arc.TargetAdjacentPoint)
+                        arc.TargetAdjacentPoint = Grid.Snapped(target)
                     End If
                 End If
             Next arc

@@ -159,7 +159,7 @@ namespace PNMLModifiers
             {
                 foreach ( PNMLNode node in selNodes )
                 {
-                    if ( nodeover.Bounds.IntersectsWith( node.Bounds ) && CanSwallow( nodeover, node ) )
+                    if ( sel.Contains( node ) && nodeover.Bounds.IntersectsWith( node.Bounds ) && CanSwallow( nodeover, node ) )
                     {
                         // The far-end nodes of the selected arcs are recorded before the swallow,
                         // because those arcs are gone once the food is deleted.

@@ -104,7 +104,7 @@ Public Class PNMLMergeNodes
 		Dim eachFood As IPNMLNodesRO = sel.Net.ContentAsSelection.Except(sel).Nodes
 		For Each food As PNMLNode In eachFood
 			For Each eater As PNMLNode In edible
-				If food.Bounds.IntersectsWith(eater.Bounds) Then
+				If sel.Contains(eater) AndAlso food.Bounds.IntersectsWith(eater.Bounds) Then
 					If CanSwallow(food, eater) Then
 						' These are the neighbours reached from eater through selected arcs. After
 						' the merge, they pick out which of food's arcs to select.
@@ -154,7 +154,7 @@ End Class
 Public Class PNMLAddArcsBetween
 	Inherits PNMLModifier
 	''' <summary>
-	''' if nodes within the sel have arcs that have the other end in the page but outside the selection.
+	''' if nodes within the sel have unselected arcs that have the other end in the selection too.
 	''' </summary>
 	Protected Overrides Default ReadOnly Property applies(ByVal sel As IPNMLSelectionRO) As Boolean
 		Get
@@ -163,7 +163,7 @@ Public Class PNMLAddArcsBetween
 					For Each EachEnd As PNMLNode In {NE.sourceNode, NE.targetNode}
 						' The node's own end of the arc is skipped, so self-loops never count.
 						If Node Is EachEnd Then Continue For
-						If sel.Contains(EachEnd) Then Continue For
+						If Not sel.Contains(EachEnd) OrElse sel.Contains(NE) Then Continue For
 						Return True
 					Next
 				Next
@@ -171,15 +171,15 @@ Public Class PNMLAddArcsBetween
 		End Get
 	End Property
 	''' <summary>
-	''' if nodes within the sel have arcs that have the other end in the page but outside the selection.
+	''' adds the arcs of nodes within the sel that have the other end in the selection too.
 	''' </summary>
 	Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
 		For Each Node As PNMLNode In sel.Nodes
 			For Each NE As PNMLArc In Node.ConnectingArcs
 				For Each EachEnd As PNMLNode In {NE.sourceNode, NE.targetNode}
 					If Node Is EachEnd Then Continue For
-					If sel.Contains(EachEnd) Then Continue For
-					' Only the arc is added; the node at its far end stays unselected.
+					If Not sel.Contains(EachEnd) Then Continue For
+					' Only the arc is added; its far end is selected already.
 					sel.Add(NE)
 				Next
 			Next

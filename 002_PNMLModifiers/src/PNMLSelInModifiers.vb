@@ -108,7 +108,7 @@ Namespace PNMLModifiers
             Dim otherObjs = sel.Net.ContentAsSelection.Except(sel).Nodes
             For Each food As PNMLNode In otherObjs
                 For Each eater As PNMLNode In objs
-                    If food.Bounds.IntersectsWith(eater.Bounds) AndAlso _
+                    If sel.Contains(eater) AndAlso food.Bounds.IntersectsWith(eater.Bounds) AndAlso _
                         CanSwallow(food, eater) Then
                         ' These are the neighbours reached through selected arcs, so those arcs
                         ' can be selected again on the survivor.
@@ -164,7 +164,7 @@ Namespace PNMLModifiers
     Public Class PNMLAddArcsBetween : Inherits PNMLModifier
 
         ''' <summary>
-        ''' Applies when a selected node has an arc whose other end lies outside the selection;
+        ''' Applies when a selected node has an unselected arc whose other end is selected too;
         ''' self-loops are skipped. Reaching the end returns False.
         ''' </summary>
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
@@ -172,7 +172,7 @@ Namespace PNMLModifiers
                 For Each arc As PNMLArc In node.ConnectingArcs
                     For Each neighb As PNMLNode In {arc.sourceNode, arc.targetNode}
                         If node Is neighb Then Continue For
-                        If sel.Contains(neighb) Then Continue For
+                        If Not sel.Contains(neighb) OrElse sel.Contains(arc) Then Continue For
                         Return True
                     Next
                 Next
@@ -180,14 +180,14 @@ Namespace PNMLModifiers
         End Function
 
         ''' <summary>
-        ''' Only those arcs are added; the outside nodes themselves are not selected.
+        ''' Only those arcs are added; no node is selected.
         ''' </summary>
         Protected Overrides Sub apply(sel As IPNMLSelection)
             For Each node As PNMLNode In sel.Nodes
                 For Each arc As PNMLArc In node.ConnectingArcs
                     For Each neighb As PNMLNode In {arc.sourceNode, arc.targetNode}
                         If node Is neighb Then Continue For
-                        If sel.Contains(neighb) Then Continue For
+                        If Not sel.Contains(neighb) Then Continue For
                         sel.Add(arc)
                     Next
                 Next
@@ -275,16 +275,16 @@ Namespace PNMLModifiers
     Public Class PNMLCombineToBiflow : Inherits PNMLModifier
 
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
-            ' Maps each transition to the first selected arc seen on it. Later arcs on that
-            ' transition are compared only with that first arc.
-            Dim t2p As New PNMLNetElementMapping
+            ' Maps each transition and place to the first selected arc seen between them. Later
+            ' arcs between the two are compared only with that first arc.
+            Dim t2p As New Dictionary(Of Object, PNMLTransPlaceArc)
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
-                    If t2p.Of(arc.transNode) Is Nothing Then
-                        t2p.SetOf(arc.transNode, arc)
+                    If Not t2p.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
+                        t2p(Tuple.Create(arc.transNode, arc.placeNode)) = arc
                     Else
-                        Dim arc0 = DirectCast(t2p.Of(arc.transNode), PNMLTransPlaceArc)
+                        Dim arc0 = t2p(Tuple.Create(arc.transNode, arc.placeNode))
                         If canSwallow(arc0, arc) Then Return True
                     End If
                 End If
@@ -292,14 +292,14 @@ Namespace PNMLModifiers
         End Function
 
         Protected Overrides Sub apply(sel As IPNMLSelection)
-            Dim t2p As New PNMLNetElementMapping
+            Dim t2p As New Dictionary(Of Object, PNMLTransPlaceArc)
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
-                    If t2p.Of(arc.transNode) Is Nothing Then
-                        t2p.SetOf(arc.transNode, arc)
+                    If Not t2p.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
+                        t2p(Tuple.Create(arc.transNode, arc.placeNode)) = arc
                     Else
-                        Dim arc0 = DirectCast(t2p.Of(arc.transNode), PNMLTransPlaceArc)
+                        Dim arc0 = t2p(Tuple.Create(arc.transNode, arc.placeNode))
                         If canSwallow(arc0, arc) Then
                             ' Removed from sel before swallow deletes it.
                             sel.Remove(arc)

@@ -285,7 +285,7 @@ Namespace PNMLModifiers
                     For Each node2 As PNMLNode In New PNMLNode() {arc.sourceNode, arc.targetNode}
                         ' An arc whose two ends are both node is never counted.
                         If Not node Is node2 _
-                         AndAlso Not sel.Contains(node2) Then Return True
+                         AndAlso sel.Contains(node2) AndAlso Not sel.Contains(arc) Then Return True
                     Next node2
                 Next arc
             Next
@@ -295,7 +295,7 @@ Namespace PNMLModifiers
                 For Each arc As PNMLArc In node.ConnectingArcs
                     For Each node2 As PNMLNode In New PNMLNode() {arc.sourceNode, arc.targetNode}
                         If Not node Is node2 _
-                         AndAlso Not sel.Contains(node2) Then sel.Add(arc)
+                         AndAlso sel.Contains(node2) Then sel.Add(arc)
                     Next node2
                 Next arc
             Next

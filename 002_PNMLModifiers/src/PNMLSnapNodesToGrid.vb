@@ -117,7 +117,7 @@ Public Class PNMLSnapNodesToGrid
                     End If
                     Dim ap As Point = a.TargetAdjacentPoint
                     ap.Offset(delta.X, delta.Y)
-                    a.TargetAdjacentPoint = Me.Grid.Snapped(a.TargetAdjacentPoint)
+                    a.TargetAdjacentPoint = Me.Grid.Snapped(ap)
                 End If
             End If
         Next

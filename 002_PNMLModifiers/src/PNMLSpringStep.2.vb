@@ -41,6 +41,8 @@ Public Class PNMLSpringStep
                 Dim delta As New PointF(n2.cX - n.cX, n2.cY - n.cY)
                 Dim distance As Double = Math.Sqrt(Math.Pow(delta.X, 2) + Math.Pow(delta.Y, 2))
                 If distance = _idealDist Then Continue For
+            ' Coincident centers have no direction, so such a pair adds no force.
+            If distance = 0 Then Continue For
                 ' Nodes that are too close always push apart, but nodes that are too far pull
                 ' together only when an arc joins them.
                 If distance > _idealDist AndAlso Not n.AnArcExistsBetween(n2) Then Continue For

@@ -332,18 +332,6 @@ Namespace PNML.Collections
     End Property
   End Class
 
-  Public Class PNMLNetElementMapping
-    Private ReadOnly _map As New PNMLNetElementBijection
-
-    Public Function [Of](ByVal e As PNMLNetElement) As PNMLNetElement
-      Return _map.Of(e)
-    End Function
-
-    Public Sub SetOf(ByVal e As PNMLNetElement, ByVal v As PNMLNetElement)
-      _map.SetOf(e, v)
-    End Sub
-  End Class
-
   Public Class PNMLNodeSorter
     Private ReadOnly _comparator As PNMLNodeComparator
 

@@ -99,9 +99,9 @@ Public Class CompositeTests
     Dim net As New PNMLDocument()
     Dim p = Place(net, 0, 0)
     Dim a = Flow(p, Trans(net, 100, 0))
-    Dim s = Sel(net, p)
+    Dim s = Sel(net, p, a.transNode)
     Assert.True(Run(New PNMLUntilSameSelectionModifier({New PNMLAddArcsBetween()}), s))
-    Assert.Equal(New PNMLNetElement() {p, a}, CType(s, PNMLSelection).ToArray())
+    Assert.Equal(New PNMLNetElement() {p, a.transNode, a}, CType(s, PNMLSelection).ToArray())
   End Sub
 
   <Fact>

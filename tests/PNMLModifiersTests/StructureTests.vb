@@ -98,14 +98,17 @@ Public Class StructureTests
   End Sub
 
   <Fact>
-  Public Sub AddArcsBetweenAddsArcsToNodesOutsideTheSelection()
+  Public Sub AddArcsBetweenAddsArcsBetweenSelectedNodes()
     Dim net As New PNMLDocument()
     Dim p = Place(net, 0, 0)
     Dim a = Flow(p, Trans(net, 100, 0))
-    Dim s = Sel(net, p)
+    Dim outside = Flow(p, Trans(net, 100, 100))
+    Dim s = Sel(net, p, a.transNode)
     Assert.True(Run(New PNMLAddArcsBetween(), s))
     Assert.True(s.Contains(a))
-    Assert.False(Applies(New PNMLAddArcsBetween(), Sel(net, CType(a.transNode, PNMLNetElement), p)))
+    Assert.False(s.Contains(outside))
+    Assert.False(Applies(New PNMLAddArcsBetween(), s))
+    Assert.False(Applies(New PNMLAddArcsBetween(), Sel(net, p)))
   End Sub
 
   <Fact>
