@@ -16,10 +16,11 @@ Public Class PNMLCombineToBiflow
 			For Each NE As PNMLNetElement In sel.Clone
 				If TypeOf NE Is PNMLTransPlaceArc Then
 					Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
-					If Not NEM.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
-						NEM(Tuple.Create(arc.transNode, arc.placeNode)) = arc
+					Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+					If Not NEM.ContainsKey(ends) Then
+						NEM(ends) = arc
 					Else
-						Dim arc2 As PNMLTransPlaceArc = NEM(Tuple.Create(arc.transNode, arc.placeNode))
+						Dim arc2 As PNMLTransPlaceArc = NEM(ends)
 						If canSwallow(arc2, arc) Then Return True
 					End If
 				End If
@@ -32,10 +33,11 @@ Public Class PNMLCombineToBiflow
 		For Each NE As PNMLNetElement In sel.Clone
 			If TypeOf NE Is PNMLTransPlaceArc Then
 				Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
-				If Not NEM.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
-					NEM(Tuple.Create(arc.transNode, arc.placeNode)) = arc
+				Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+				If Not NEM.ContainsKey(ends) Then
+					NEM(ends) = arc
 				Else
-					Dim arc2 As PNMLTransPlaceArc = NEM(Tuple.Create(arc.transNode, arc.placeNode))
+					Dim arc2 As PNMLTransPlaceArc = NEM(ends)
 					If canSwallow(arc2, arc) Then
 						' Removed from sel before swallow deletes it.
 						sel.Remove(arc)

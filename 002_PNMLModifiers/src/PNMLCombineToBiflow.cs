@@ -18,10 +18,11 @@ namespace PNMLModifiers
 				PNMLTransPlaceArc tpa = (PNMLTransPlaceArc)ne;
 				// The first arc seen for each transition and place is the one that absorbs later
 				// matches.
-				if (!tran2Arc.ContainsKey( System.Tuple.Create( tpa.transNode, tpa.placeNode ) )) tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )] = tpa;
+				var ends = System.Tuple.Create( tpa.transNode, tpa.placeNode );
+				if (!tran2Arc.ContainsKey( ends )) tran2Arc[ends] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )];
+    				PNMLTransPlaceArc arc = tran2Arc[ends];
 				    if (canSwallow(arc, tpa)) return true;
 				}
 			}
@@ -35,10 +36,11 @@ namespace PNMLModifiers
 			{
 				if (!(ne is PNMLTransPlaceArc)) continue;
 				PNMLTransPlaceArc tpa = (PNMLTransPlaceArc)ne;
-				if (!tran2Arc.ContainsKey( System.Tuple.Create( tpa.transNode, tpa.placeNode ) )) tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )] = tpa;
+				var ends = System.Tuple.Create( tpa.transNode, tpa.placeNode );
+				if (!tran2Arc.ContainsKey( ends )) tran2Arc[ends] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = tran2Arc[System.Tuple.Create( tpa.transNode, tpa.placeNode )];
+    				PNMLTransPlaceArc arc = tran2Arc[ends];
 				    if (canSwallow(arc, tpa))
 				    {
 				        // The absorbed arc leaves the selection before it is deleted, which is why

@@ -281,10 +281,11 @@ Namespace PNMLModifiers
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
-                    If Not t2p.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
-                        t2p(Tuple.Create(arc.transNode, arc.placeNode)) = arc
+                    Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+                    If Not t2p.ContainsKey(ends) Then
+                        t2p(ends) = arc
                     Else
-                        Dim arc0 = t2p(Tuple.Create(arc.transNode, arc.placeNode))
+                        Dim arc0 = t2p(ends)
                         If canSwallow(arc0, arc) Then Return True
                     End If
                 End If
@@ -296,10 +297,11 @@ Namespace PNMLModifiers
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
-                    If Not t2p.ContainsKey(Tuple.Create(arc.transNode, arc.placeNode)) Then
-                        t2p(Tuple.Create(arc.transNode, arc.placeNode)) = arc
+                    Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
+                    If Not t2p.ContainsKey(ends) Then
+                        t2p(ends) = arc
                     Else
-                        Dim arc0 = t2p(Tuple.Create(arc.transNode, arc.placeNode))
+                        Dim arc0 = t2p(ends)
                         If canSwallow(arc0, arc) Then
                             ' Removed from sel before swallow deletes it.
                             sel.Remove(arc)
