@@ -1,6 +1,5 @@
 using System;
 using System.Drawing;
-using Microsoft.VisualBasic.CompilerServices;
 using PNML;
 using PNMLModifiers;
 using PNMLProperties;
@@ -70,7 +69,7 @@ namespace PNMLManagers
 
         private Drawing.HitTesting.RectangleHit hitOutside()
         {
-            return global::Drawing.HitTesting.RectangleHit.Outside;
+            return Drawing.HitTesting.RectangleHit.Outside;
         }
 
         /// <summary>
@@ -115,8 +114,8 @@ namespace PNMLManagers
             AddCommand("connect here", new PNMLAddedOrOriginal(new PNMLConnectHere(primarySelector)));
             AddCommand("invert flow", new PNMLEachElementModifier(new PNMLInvertArcFlow()));
             string[] channelArcs = new string[] {"inflow", "outflow", "biflow", "inhibitor", "reset"};
-            // Each arc type gives a command and a property; "change to inflow" becomes "change to
-            // inflow" and "is inflow" stays as it is.
+            // Each arc type gives a command and a property, such as "change to inflow" and "is
+            // inflow".
             foreach (string typ in channelArcs)
             {
                 AddCommand("change to " + typ, new PNMLTestedOnPrimaryModifier(new PNMLEachElementModifier(new PNMLChangeChannelArcType(typ)), primarySelector));
@@ -141,18 +140,18 @@ namespace PNMLManagers
             AddCommand("change to timed", new PNMLEachElementModifier(new PNMLSetTimedness(true)));
             // The same modifier is kept for the property below, so "is timed" holds exactly when
             // "change to untimed" would apply.
-            IPNMLModifier mod = new PNMLEachElementModifier(new PNMLSetTimedness(false));
-            AddCommand("change to untimed", mod);
-            AddProperty("is timed", new PNMLApplies(mod));
+            IPNMLModifier notTimed = new PNMLEachElementModifier(new PNMLSetTimedness(false));
+            AddCommand("change to untimed", notTimed);
+            AddProperty("is timed", new PNMLApplies(notTimed));
             AddCommand("change to xor", new PNMLEachElementModifier(new PNMLSetXorness(true)));
             // "is xor" is tested by whether the change to "and" applies, not by a separate check.
-            IPNMLModifier notxor = new PNMLEachElementModifier(new PNMLSetXorness(false));
-            AddCommand("change to and", notxor);
-            AddProperty("is xor", new PNMLApplies(notxor));
+            IPNMLModifier notXor = new PNMLEachElementModifier(new PNMLSetXorness(false));
+            AddCommand("change to and", notXor);
+            AddProperty("is xor", new PNMLApplies(notXor));
             AddCommand("change to case sensitive", new PNMLEachElementModifier(new PNMLSetCaseSensitivity(true)));
-            IPNMLModifier notcaseSensitive = new PNMLEachElementModifier(new PNMLSetCaseSensitivity(false));
-            AddCommand("change to case insensitive", notcaseSensitive);
-            AddProperty("is case sensitive", new PNMLApplies(notcaseSensitive));
+            IPNMLModifier notCaseSensitive = new PNMLEachElementModifier(new PNMLSetCaseSensitivity(false));
+            AddCommand("change to case insensitive", notCaseSensitive);
+            AddProperty("is case sensitive", new PNMLApplies(notCaseSensitive));
             AddCommand("change to store", new PNMLEachElementModifier(new PNMLSetStoreness(true)));
             IPNMLModifier notStore = new PNMLEachElementModifier(new PNMLSetStoreness(false));
             AddCommand("change to channel", notStore);
@@ -163,7 +162,7 @@ namespace PNMLManagers
             AddCommand("Desel/Esparza abstraction", new PNMLAbstractionRule());
             AddCommand("Unfold XOR", new PNMLXor2And());
             // Merged arcs are normalized afterward with a spacing value of 5.
-            AddCommand("merge arcs", new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLMergeArcs(), new PNMLEachElementModifier(new PNMLNormalizeSupportPoints((float)5.0))}));
+            AddCommand("merge arcs", new PNMLSequentialModifier(new IPNMLModifier[] {new PNMLMergeArcs(), new PNMLEachElementModifier(new PNMLNormalizeSupportPoints(5f))}));
             AddCommand("Transition Loop Addition", new PNMLLoopAddition());
             AddCommand("Place Loop Addition", new PNMLPlaceLoopAddition());
             // Each element is expanded as its own selection and then stretched along one axis to

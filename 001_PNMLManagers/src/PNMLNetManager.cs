@@ -1,7 +1,6 @@
 using System.Collections;
 using System.Runtime.CompilerServices;
 using System.Text.RegularExpressions;
-using Microsoft.VisualBasic.CompilerServices;
 using PNML;
 using PNMLModifiers;
 using PNMLProperties;
@@ -29,16 +28,16 @@ namespace PNMLManagers
         /// </summary>
         private static readonly Regex NormalizeRx = new Regex("\\W+", RegexOptions.IgnoreCase | RegexOptions.Compiled | RegexOptions.CultureInvariant);
 
-        private static string get_normalized(string name)
+        private static string Normalize(string name)
         {
             return NormalizeRx.Replace(name, " ").ToLower();
         }
 
         protected void AddCommand(string name, IPNMLModifier m)
         {
-            name = get_normalized(name);
+            name = Normalize(name);
             // A name that normalizes to empty is ignored rather than stored.
-            if (string.Compare(name, "", false) == 0)
+            if (name.Length == 0)
             {
                 return;
             }
@@ -48,8 +47,8 @@ namespace PNMLManagers
 
         protected void AddProperty(string name, IPNMLProperty p)
         {
-            name = get_normalized(name);
-            if (string.Compare(name, "", false) == 0)
+            name = Normalize(name);
+            if (name.Length == 0)
             {
                 return;
             }
@@ -65,8 +64,8 @@ namespace PNMLManagers
         {
             get
             {
-                name = get_normalized(name);
-                if (string.Compare(name, "", false) == 0 || !_commands.Contains(name))
+                name = Normalize(name);
+                if (name.Length == 0 || !_commands.Contains(name))
                 {
                     return false;
                 }
@@ -76,7 +75,7 @@ namespace PNMLManagers
 
         public virtual void Apply(string name, IPNMLSelection sel)
         {
-            name = get_normalized(name);
+            name = Normalize(name);
             // The applicability check runs first, so a command that does not apply does nothing
             // and raises no error.
             if (!this[name, sel])
@@ -89,10 +88,10 @@ namespace PNMLManagers
         /// <summary>
         /// Unknown or empty property names give false.
         /// </summary>
-        public bool get_HoldsOn(string name, IPNMLSelection sel)
+        public bool HoldsOn(string name, IPNMLSelection sel)
         {
-            name = get_normalized(name);
-            if (string.Compare(name, "", false) == 0 || !_properties.Contains(name))
+            name = Normalize(name);
+            if (name.Length == 0 || !_properties.Contains(name))
             {
                 return false;
             }

@@ -34,11 +34,11 @@ namespace PNMLManagers
                 }
                 // The selection is cloned before enumeration, so changes to it while this runs do
                 // not affect the loop.
-                foreach (PNMLNetElement item in (IPNMLNetElementEnumerable) sel.Clone())
+                foreach (PNMLNetElement item in sel.Clone())
                 {
                     if (item is PNMLPage)
                     {
-                        foreach (PNMLNet net in (IPNMLNetEnumerable) ((PNMLNet) ((PNMLPage) item).net).AllNets())
+                        foreach (PNMLNet net in ((PNMLPage) item).net.AllNets())
                         {
                             if (_mgr[name, net.ContentAsSelection])
                             {
@@ -59,11 +59,11 @@ namespace PNMLManagers
             }
             // Enumerating a clone keeps the loop valid while the applied commands change the
             // selection and its nets.
-            foreach (PNMLNetElement item in (IPNMLNetElementEnumerable) sel.Clone())
+            foreach (PNMLNetElement item in sel.Clone())
             {
                 if (item is PNMLPage)
                 {
-                    foreach (PNMLNet net in (IPNMLNetEnumerable) ((PNMLNet) ((PNMLPage) item).net).AllNets())
+                    foreach (PNMLNet net in ((PNMLPage) item).net.AllNets())
                     {
                         // Each nested net gets the command on its full content; the wrapped
                         // manager checks applicability per net.

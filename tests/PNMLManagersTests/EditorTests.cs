@@ -63,7 +63,7 @@ public class EditorTests
         editor.Apply("no such command", s);
         editor.Apply("", s);
         Assert.False(editor["", s]);
-        Assert.False(editor.get_HoldsOn("is nothing", s));
+        Assert.False(editor.HoldsOn("is nothing", s));
         Assert.Equal(new Point(13, 7), p.Center);
         editor.Apply("SNAP", s);
         Assert.Equal(Point.Empty, p.Center);
@@ -169,21 +169,21 @@ public class EditorTests
         var a = Flow(Place(net, 0, 0), Trans(net, 100, 0));
         var ed = live();
         primary = a;
-        Assert.True(ed.get_HoldsOn("is inflow", Sel(net)));
+        Assert.True(ed.HoldsOn("is inflow", Sel(net)));
         ed.Apply("invert flow", Sel(net, a));
-        Assert.True(ed.get_HoldsOn("is outflow", Sel(net)));
+        Assert.True(ed.HoldsOn("is outflow", Sel(net)));
         ed.Apply("change to reset", Sel(net, a));
-        Assert.True(ed.get_HoldsOn("is reset", Sel(net)));
+        Assert.True(ed.HoldsOn("is reset", Sel(net)));
         Assert.False(ed["change to reset", Sel(net, a)]);
         var store = new PNMLPlace(true, false, Point.Empty, PNMLNode.DefaultSize, net);
         var u = new PNMLTransPlaceArc("U", Trans(net, 0, 100), store);
         primary = u;
-        Assert.False(ed.get_HoldsOn("is reader", Sel(net)));
+        Assert.False(ed.HoldsOn("is reader", Sel(net)));
         ed.Apply("change to reader", Sel(net, u));
-        Assert.True(ed.get_HoldsOn("is reader", Sel(net)));
+        Assert.True(ed.HoldsOn("is reader", Sel(net)));
         ed.Apply("change to nonupdater", Sel(net, u));
         Assert.Equal("R", u.FullType);
-        Assert.False(ed.get_HoldsOn("is updater", Sel(net)));
+        Assert.False(ed.HoldsOn("is updater", Sel(net)));
     }
 
     [Fact]
@@ -217,22 +217,22 @@ public class EditorTests
         var t = Trans(net, 100, 0);
         var s = Sel(net, p, t);
         editor.Apply("change to timed", s);
-        Assert.True(editor.get_HoldsOn("is timed", s));
+        Assert.True(editor.HoldsOn("is timed", s));
         editor.Apply("change to xor", s);
-        Assert.True(editor.get_HoldsOn("is xor", s));
+        Assert.True(editor.HoldsOn("is xor", s));
         editor.Apply("change to and", s);
-        Assert.False(editor.get_HoldsOn("is xor", s));
+        Assert.False(editor.HoldsOn("is xor", s));
         editor.Apply("add token", s);
         editor.Apply("add token", s);
         editor.Apply("remove token", s);
         Assert.Equal(1, p.Marking.Count());
         editor.Apply("change to case sensitive", s);
-        Assert.True(editor.get_HoldsOn("is case sensitive", s));
+        Assert.True(editor.HoldsOn("is case sensitive", s));
         Assert.False(editor["add token", s]);
         editor.Apply("change to store", s);
-        Assert.True(editor.get_HoldsOn("is store", s));
+        Assert.True(editor.HoldsOn("is store", s));
         editor.Apply("change to channel", s);
-        Assert.False(editor.get_HoldsOn("is store", s));
+        Assert.False(editor.HoldsOn("is store", s));
     }
 
     [Fact]
