@@ -37,7 +37,7 @@ Public Class PNMLChangeStoreArcAspect
       With CType(elem, PNMLPagePlaceArc)
         ' For an arc to a page, the aspect is set on every arc connected to the pinned place,
         ' references included, and not on this arc.
-        For Each arc As PNMLTransPlaceArc In CType(.Pin, PNMLRefOrPlace).ConnectingArcsInclRefs
+        For Each arc As PNMLTransPlaceArc In .Pin.ConnectingArcsInclRefs
           arc.SetFullType(PNMLTransPlaceArc.WithAspect(arc.FullType, _aspect, _wanted))
         Next
       End With

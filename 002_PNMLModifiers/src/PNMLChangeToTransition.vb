@@ -22,16 +22,16 @@ Namespace PNMLModifiers
         ''' now part of the parent.
         ''' </summary>
         Private Shared Function flatten(ByVal page As PNMLPage) As IPNMLSelection
-            Dim pageContent As IPNMLSelection = CType(page.net, PNMLNet).ContentAsSelection
-            Dim map As IPNMLNetElementBijection = CType(page, PNMLNetElement).Container.CopyFrom(pageContent)
+            Dim pageContent As IPNMLSelection = page.net.ContentAsSelection
+            Dim map As IPNMLNetElementBijection = page.Container.CopyFrom(pageContent)
             Dim placeRefs As PNMLReferencePlaces = New PNMLReferencePlaces
-            Dim result As IPNMLSelection = New PNMLSelection(CType(page, PNMLNetElement).Container)
+            Dim result As IPNMLSelection = New PNMLSelection(page.Container)
             For Each orig As PNMLNetElement In map.Domain
                 Dim copy As PNMLNetElement = map.Of(orig)
                 ' Copies that are missing or not placed directly in the page's container are left
                 ' out of the result.
                 If copy Is Nothing Then
-                ElseIf copy.Container IsNot CType(page, PNMLNetElement).Container Then
+                ElseIf copy.Container IsNot page.Container Then
                 ElseIf TypeOf orig Is PNMLReferencePlace Then
                     placeRefs.Add(CType(orig, PNMLReferencePlace))
                 Else
@@ -55,7 +55,7 @@ Namespace PNMLModifiers
             ' The page's own Center is still read after deletion to position the copies where the
             ' page stood.
             page.Delete()
-            result.Center = CType(page, PNMLNode).Center
+            result.Center = page.Center
             ' One shared vertical, non-compact stretcher pushes the whole net above and below the
             ' copies apart to make room for them.
             Static honorAuxTransitions As IPNMLModifier = New PNML1DStretcher(True, False)
@@ -76,14 +76,14 @@ Namespace PNMLModifiers
         ''' deviations 1 and 1 give 2.
         ''' </summary>
         Public Shared Function ConvertedToTransition(ByVal page As PNMLPage) As PNMLTransition
-            Dim trans As PNMLTransition = New PNMLTransition(False, page.Center, page.Dimension, CType(page, PNMLNetElement).Container)
-            CType(trans, PNMLNetElement).Name = CType(page, PNMLNetElement).Name
-            CType(trans, PNMLNetElement).Description = CType(page, PNMLNetElement).Description
+            Dim trans As PNMLTransition = New PNMLTransition(False, page.Center, page.Dimension, page.Container)
+            trans.Name = page.Name
+            trans.Description = page.Description
             Dim meanTime As Double = 0
             Dim devTime As Double = 0
             Dim fixedCost As Double = 0
             Dim costPerTime As Double = 0
-            For Each internal As PNMLTransition In CType(page.net, PNMLNet).AllTransitions
+            For Each internal As PNMLTransition In page.net.AllTransitions
                 meanTime += internal.ProcessingTimeMean
                 devTime += internal.ProcessingTimeDeviation
                 fixedCost += internal.ProcessingCostFixed
@@ -101,11 +101,11 @@ Namespace PNMLModifiers
             ' It carries over the name, description, arc type, token counts and a cloned copy of
             ' the support points.
             Dim translArcs As PNMLTransPlaceArcs = New PNMLTransPlaceArcs
-            For Each placeRef As PNMLReferencePlace In CType(page.net, PNMLNet).refPlace
+            For Each placeRef As PNMLReferencePlace In page.net.refPlace
                 Dim newTransArc As PNMLTransPlaceArc = New PNMLTransPlaceArc(placeRef.ArcType, trans, placeRef.Ref)
-                CType(newTransArc, PNMLNetElement).Name = CType(placeRef, PNMLNetElement).Name
-                CType(newTransArc, PNMLNetElement).Description = CType(placeRef, PNMLNetElement).Description
-                CType(newTransArc, PNMLArc).SupportPoints = CType(placeRef.Arc, PNMLArc).SupportPoints.Clone()
+                newTransArc.Name = placeRef.Name
+                newTransArc.Description = placeRef.Description
+                newTransArc.SupportPoints = placeRef.Arc.SupportPoints.Clone()
                 newTransArc.SetNrTokensConsumed(placeRef.Arc.NrTokensConsumed)
                 newTransArc.SetNrTokensProduced(placeRef.Arc.NrTokensProduced)
                 translArcs.Add(newTransArc)
@@ -124,7 +124,7 @@ Namespace PNMLModifiers
                     ' The page and its arcs leave the selection before the page is deleted, so the
                     ' selection never keeps deleted elements.
                     sel.Remove(page)
-                    For Each arc As PNMLArc In CType(page, PNMLNode).ConnectingArcsWithVirtual
+                    For Each arc As PNMLArc In page.ConnectingArcsWithVirtual
                         sel.Remove(arc)
                     Next
                     If _keepContent Then

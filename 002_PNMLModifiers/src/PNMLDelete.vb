@@ -15,7 +15,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(ByVal sel As PNML.IPNMLSelection)
             ' make sure connecting arcs of effective places (of all non-empty selectedSubnets) are deleted
             For Each ref As PNML.PNMLRefOrPlace In sel.RefOrPlaces
-                For Each arc As PNML.PNMLPagePlaceArc In CType(ref, PNML.PNMLNode).ConnectingVirtualArcs
+                For Each arc As PNML.PNMLPagePlaceArc In ref.ConnectingVirtualArcs
                     sel.Add(arc)
                 Next
             Next
@@ -24,7 +24,7 @@ Namespace PNMLModifiers
             ' Subnets must be recorded before deletion. Afterwards the arcs linking them to the
             ' pins no longer exist.
             For Each virtTrans As PNML.PNMLPagePlaceArc In sel.ArcsVirtual
-                For Each transArc As PNML.PNMLTransPlaceArc In CType(virtTrans.Pin, PNML.PNMLRefOrPlace).ConnectingArcsInclRefs
+                For Each transArc As PNML.PNMLTransPlaceArc In virtTrans.Pin.ConnectingArcsInclRefs
                     Dim subnet As PNML.PNMLSubNet = CType(transArc.Container, PNML.PNMLSubNet)
                     If Not selectedSubnets.Contains(subnet) AndAlso subnet.Container.IsPlaceXor Then
                         selectedSubnets.Add(transArc.Container)
@@ -48,7 +48,7 @@ Namespace PNMLModifiers
                 ' deletion changes the set.
                 Dim outTrans As IPNMLTransitionsCountableRO = ePlace.Preset
                 Dim outCount As Integer = outTrans.Count
-                For Each tr As PNML.PNMLTransition In CType(outTrans.Clone, IPNMLTransitionsRO)
+                For Each tr As PNML.PNMLTransition In outTrans.Clone
                     If tr.Preset.IsEmpty AndAlso outCount > 1 Then
                         tr.Delete()
                         outCount -= 1
@@ -58,7 +58,7 @@ Namespace PNMLModifiers
                 ' but never the last one.
                 Dim inTrans As IPNMLTransitionsCountableRO = ePlace.Postset
                 Dim inCount As Integer = inTrans.Count
-                For Each tr As PNML.PNMLTransition In CType(inTrans.Clone, IPNMLTransitionsRO)
+                For Each tr As PNML.PNMLTransition In inTrans.Clone
                     If tr.Postset.IsEmpty AndAlso inCount > 1 Then
                         tr.Delete()
                         inCount -= 1

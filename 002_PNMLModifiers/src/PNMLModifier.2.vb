@@ -107,7 +107,7 @@ Namespace PNMLModifiers
             ' container.
             If Not canConnect(elem) Then Return New PNMLSelection(elem.Container)
 
-            Dim selCopy As IPNMLSelection
+            Dim connected As IPNMLSelection
             Dim objOfInterest As PNMLNetElement = Primary()
 
             If Not TypeOf elem Is PNMLNode OrElse _
@@ -130,14 +130,14 @@ Namespace PNMLModifiers
                 xorPages.Add(CType(elem, PNMLPage))
             End If
 
-            selCopy = Connecting.Connect(CType(elem, PNMLNode), CType(objOfInterest, PNMLNode), _arcType)
+            connected = Connecting.Connect(CType(elem, PNMLNode), CType(objOfInterest, PNMLNode), _arcType)
 
-            For Each pagePlaceArc As PNMLPagePlaceArc In selCopy.ArcsVirtual
+            For Each pagePlaceArc As PNMLPagePlaceArc In connected.ArcsVirtual
                 If xorPages.Contains(CType(pagePlaceArc.processNode, PNMLPage)) Then
                     Dim place As PNMLPlace
                     Dim transitions As New PNMLTransitions()
 
-                    place = CType(CType(pagePlaceArc.Pin, PNMLNetElement).Container.place, IPNMLPlacesRO).One()
+                    place = pagePlaceArc.Pin.Container.place.One()
 
 
                     ' The pin is also joined to the place in the pin's own container, using the
@@ -168,13 +168,13 @@ Namespace PNMLModifiers
                             Next
                     End Select
                     ' The deletions run over a copy of the list rather than the list itself.
-                    For Each transition As PNMLTransition In CType(transitions.Clone(), PNMLTransitionSequence)
+                    For Each transition As PNMLTransition In transitions.Clone()
                         transition.Delete()
                     Next
                 End If
             Next
 
-            Return selCopy
+            Return connected
         End Function
 
 
@@ -197,7 +197,7 @@ Namespace PNMLModifiers
 
             ' The loop runs over a snapshot because connect adds new arcs to sel while it runs.
             ' Only the elements selected at the start are connected.
-            For Each elem As PNMLNetElement In CType(sel.Clone(), IPNMLSelectionRO)
+            For Each elem As PNMLNetElement In sel.Clone()
                 sel.AddRange(connect(elem))
             Next
         End Sub

@@ -95,9 +95,9 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Repeats while the property fails and some member applies. It ends only when the
             ' members make the property hold or all stop applying.
-            While applies(CType(sel, IPNMLSelectionRO))
+            While applies(sel)
                 For Each mod_ As IPNMLModifier In Members
-                    If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then mod_.Apply(sel)
+                    If mod_.Applies(sel) Then mod_.Apply(sel)
                 Next
             End While
         End Sub
@@ -128,9 +128,9 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Ends only when the property stops holding or no member applies, so the members must
             ' eventually change one of these.
-            While applies(CType(sel, IPNMLSelectionRO))
+            While applies(sel)
                 For Each mod_ As IPNMLModifier In Members
-                    If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                    If mod_.Applies(sel) Then
                         mod_.Apply(sel)
                     End If
                 Next
@@ -214,9 +214,9 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Runs a single pass. Each member is re-tested against the selection as earlier
             ' members left it.
-            If applies(CType(sel, IPNMLSelectionRO)) Then
+            If applies(sel) Then
                 For Each mod_ As IPNMLModifier In Members
-                    If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                    If mod_.Applies(sel) Then
                         mod_.Apply(sel)
                     End If
                 Next
@@ -246,9 +246,9 @@ Namespace PNMLModifiers
         End Function
 
         Protected Overrides Sub apply(sel As IPNMLSelection)
-            While applies(CType(sel, IPNMLSelectionRO))
+            While applies(sel)
                 For Each mod_ As IPNMLModifier In Members
-                    If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                    If mod_.Applies(sel) Then
                         mod_.Apply(sel)
                     Else : Exit Sub
                     End If
@@ -332,7 +332,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Only the criterion is checked here. The wrapped modifier's own Applies is not
             ' consulted before Apply.
-            If criterion(CType(sel, IPNMLSelectionRO)) Then modifier.Apply(sel)
+            If criterion(sel) Then modifier.Apply(sel)
         End Sub
     End Class
 
@@ -345,9 +345,9 @@ Namespace PNMLModifiers
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
             ' apply runs on a clone once for every applies call, so any effect it has beyond that
             ' cloned selection also happens during the test.
-            Dim ras = sel.Clone()
-            apply(ras)
-            Return ras.IsEmpty
+            Dim selCopy = sel.Clone()
+            apply(selCopy)
+            Return selCopy.IsEmpty
         End Function
 
     End Class
@@ -405,7 +405,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
 
             Dim lTrans As PNMLTransition
-            Dim lXorVar As PNMLPage
+            Dim lXorPage As PNMLPage
             Dim lArc As PNMLTransPlaceArc
             ' Iterates over a clone because sel gains pages and arcs and loses transitions inside
             ' the loop.
@@ -414,10 +414,10 @@ Namespace PNMLModifiers
                     'there is a transition in the selection
                     lTrans = CType(ne, PNMLTransition)
 
-                    lXorVar = Xor4Trans(CType(ne, PNMLTransition))
-                    sel.Add(lXorVar)
+                    lXorPage = Xor4Trans(lTrans)
+                    sel.Add(lXorPage)
                     'add all transition arcs to the page to the selection
-                    For Each lArc In lXorVar.ConnectingArcs
+                    For Each lArc In lXorPage.ConnectingArcs
                         sel.Add(lArc)
                     Next
                     'remove the trans. arcs outside page
@@ -600,7 +600,7 @@ Namespace PNMLModifiers
             ' Members run in constructor order, each re-tested on the current selection. One that
             ' does not apply is skipped and the rest still run.
             For Each mod_ As IPNMLModifier In Members
-                If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then mod_.Apply(sel)
+                If mod_.Applies(sel) Then mod_.Apply(sel)
             Next
         End Sub
     End Class
@@ -627,7 +627,7 @@ Namespace PNMLModifiers
             'first we select the applying modifiers
             Dim applyingModifs As New Modifiers.PNMLIModifiers
             For Each mod_ As IPNMLModifier In Members
-                If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                If mod_.Applies(sel) Then
                     applyingModifs.Add(mod_)
                 End If
             Next
@@ -659,7 +659,7 @@ Namespace PNMLModifiers
             'first we select the applying modifiers
             Dim lSelectedMods As New Modifiers.PNMLIModifierWeightedSet
             For Each mod_ As IPNMLModifier In _weightedMembers
-                If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                If mod_.Applies(sel) Then
                     ' Each applicable modifier keeps the weight it has in _weightedMembers, and
                     ' Any draws from these with rndGen.
                     lSelectedMods.SetWeight(mod_, _weightedMembers.Weight(mod_))
@@ -669,8 +669,8 @@ Namespace PNMLModifiers
                 Return
             End If
             'select at random one of the modifiers
-            Dim randoMods = lSelectedMods.Any(rndGen)
-            randoMods.Apply(sel)
+            Dim randomMod = lSelectedMods.Any(rndGen)
+            randomMod.Apply(sel)
         End Sub
 
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
@@ -708,15 +708,15 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Example: if sel is {a,b} and the modifier turns the clone into {b,c}, sel becomes
             ' {c}. If the clone ends as {a}, sel stays {a,b}.
-            Dim ras = sel.Clone()
-            modifier.Apply(ras)
+            Dim selCopy = sel.Clone()
+            modifier.Apply(selCopy)
             For Each ne As PNMLNetElement In sel
-                ras.Remove(ne)
+                selCopy.Remove(ne)
             Next
             ' When the modifier added nothing new, the original selection is kept as it was.
-            If Not ras.IsEmpty() Then
+            If Not selCopy.IsEmpty() Then
                 sel.Clear()
-                sel.AddRange(ras)
+                sel.AddRange(selCopy)
             End If
         End Sub
 
@@ -742,7 +742,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Only the first member that applies, in constructor order, is run.
             For Each mod_ As IPNMLModifier In Members
-                If mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                If mod_.Applies(sel) Then
                     mod_.Apply(sel)
                     Return
                 End If
@@ -774,7 +774,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(sel As IPNMLSelection)
             ' Stops at the first member that does not apply. Changes made by earlier members stay.
             For Each mod_ As IPNMLModifier In Members
-                If Not mod_.Applies(CType(sel, IPNMLSelectionRO)) Then
+                If Not mod_.Applies(sel) Then
                     Exit Sub
                 Else : mod_.Apply(sel)
                 End If
@@ -886,8 +886,8 @@ Namespace PNMLModifiers
         End Sub
 
 
-        Public Sub New(ByVal em As PNMLElementModifier, ByVal primarySelector As PNMLNetElementProvider)
-            Me.New(New PNMLEachElementModifier(em), primarySelector)
+        Public Sub New(ByVal elemModifier As PNMLElementModifier, ByVal primarySelector As PNMLNetElementProvider)
+            Me.New(New PNMLEachElementModifier(elemModifier), primarySelector)
         End Sub
 
         ''' <summary>
@@ -897,10 +897,10 @@ Namespace PNMLModifiers
         Protected ReadOnly Property primarySelection As IPNMLSelection
             Get
                 'theSelection contains only the primary element passed to the object
-                Dim theP = Primary()
-                If theP Is Nothing Then Return Nothing
-                Dim theSelection As New PNMLSelection(theP.Container)
-                theSelection.Add(theP)
+                Dim primaryElem = Primary()
+                If primaryElem Is Nothing Then Return Nothing
+                Dim theSelection As New PNMLSelection(primaryElem.Container)
+                theSelection.Add(primaryElem)
                 Return theSelection
             End Get
         End Property

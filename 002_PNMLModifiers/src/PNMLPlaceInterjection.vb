@@ -45,25 +45,25 @@ Namespace PNMLModifiers
             t0Elems.Add(t0)
             ' ts is a copy of t0 in the same container.
             Dim ts As PNMLTransition = DirectCast(t0.Container.CopyFrom(t0Elems).Of(t0), PNMLTransition)
-            '      tâ‚€ tâ‚— = ts
-            '           â‚—â‚  âˆ¨
-            '           â‚—â‚‚  âˆ¨
-            'â‚â‚
-            'â‚â‚‚
-            Dim outputarcs1 As New PNMLTransPlaceArcs
-            For Each oldOutArc In t0.OutputArcs 'for all out flows of tâ‚€ add
-                Dim newARC = DirectCast(Connecting.Connect(oldOutArc.placeNode, ts, "outflow").Arcs.One, PNMLTransPlaceArc)
-                newARC.SetNrTokensProduced(oldOutArc.NrTokensProduced)
+            '      t₀ tₗ = ts
+            '           ₗ₁  ∨
+            '           ₗ₂  ∨
+            '₁₁
+            '₁₂
+            Dim pureOutputArcs As New PNMLTransPlaceArcs
+            For Each oldOutArc In t0.OutputArcs 'for all out flows of t₀ add
+                Dim newArc = DirectCast(Connecting.Connect(oldOutArc.placeNode, ts, "outflow").Arcs.One, PNMLTransPlaceArc)
+                newArc.SetNrTokensProduced(oldOutArc.NrTokensProduced)
                 ' Pure output arcs are collected and deleted after the loop, not while
                 ' t0.OutputArcs is being enumerated. Arcs that also consume keep only their
                 ' consumption on t0.
                 If oldOutArc.NrTokensConsumed = 0 Then
-                    outputarcs1.Add(oldOutArc)
+                    pureOutputArcs.Add(oldOutArc)
                 Else
                     oldOutArc.SetNrTokensProduced(0)
                 End If
             Next
-            For Each arc In outputarcs1
+            For Each arc In pureOutputArcs
                 arc.Delete()
             Next
             ' Connects t0 to ts and selects the result.

@@ -162,7 +162,7 @@ Namespace PNMLModifiers
                     If eater_r.Ref IsNot food_r.Ref Then Return False
                     Return PNMLTransPlaceArc.CanCombineTypes(eater_r.ArcType, food_r.ArcType)
                 Else
-                    If CType(eater_r, PNMLRefOrPlace).IsReferredTo Then
+                    If eater_r.IsReferredTo Then
                         Return food.ConnectingArcsWithVirtual.IsEmpty
                     Else
                         Return food.ConnectingArcsWithVirtual.IsSingleton
@@ -193,7 +193,7 @@ Namespace PNMLModifiers
             Dim sel As PNMLSelection = New PNMLSelection(eater.Container)
             ' The loop runs over a snapshot of food's arcs, so changes made while copying do not
             ' affect it.
-            For Each arc As PNMLArc In CType(food.ConnectingArcsWithVirtual.Clone, PNML.Collections.PNMLArcSequence)
+            For Each arc As PNMLArc In food.ConnectingArcsWithVirtual.Clone
                 arc.CopyToUsing(arc.Container, corr)
                 Dim corr_arc As PNMLArc = corr.Of(arc)
                 ' Only copies that land in eater's container are merged.
@@ -210,7 +210,7 @@ Namespace PNMLModifiers
         Protected Overrides Function applies(ByVal sel As IPNMLSelectionRO) As Boolean
             'eviter de trop manger (seulement les bietages artificiels, typiquement)
             'eater = node est dans sel; on cherche un food parmi tout le net et ailleurs (hole pour merger avec **self**)
-            For Each food As PNMLNode In (DirectCast(sel.Net.ContentAsSelection.Except(sel), IPNMLSelectionRO)).Nodes
+            For Each food As PNMLNode In sel.Net.ContentAsSelection.Except(sel).Nodes
                 For Each eater As PNMLNode In sel.Nodes
                     Dim rect As Rectangle = food.Bounds
                     ' CanSwallow is called with the unselected node as the eater, so the
@@ -223,7 +223,7 @@ Namespace PNMLModifiers
         Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
             'eviter de trop manger (seulement les bietages artificiels, typiquement)
             'eater = node est dans sel; on cherche un food parmi tout le net et ailleurs (hole pour merger avec **self**)
-            For Each food As PNMLNode In (DirectCast(DirectCast(DirectCast(sel.Net.ContentAsSelection, IPNMLSelectionRO).Except(sel), IPNMLSelectionRO), IPNMLSelectionRO)).Nodes
+            For Each food As PNMLNode In sel.Net.ContentAsSelection.Except(sel).Nodes
                 For Each eater As PNMLNode In sel.Nodes
                     Dim rect As Rectangle = food.Bounds
                     If rect.IntersectsWith(eater.Bounds) AndAlso CanSwallow(food, eater) Then
@@ -262,7 +262,7 @@ Namespace PNMLModifiers
 
         Protected Overrides Function applies(ByVal sel As IPNMLSelectionRO) As Boolean
             ' Applies only while some net element is not yet selected.
-            Return Not (DirectCast(sel.Net.ContentAsSelection.Except(sel), PNML.Collections.IPNMLNetElementsRO)).IsEmpty
+            Return Not sel.Net.ContentAsSelection.Except(sel).IsEmpty
         End Function
         Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
             sel.AddRange(sel.Net.ContentAsSelection)

@@ -40,16 +40,16 @@ Public Class PNMLXor2And
          PNMLLinearlyTransform.ScaleBy(New PointF(0.5F, 0.5F)))
         splitterR2L.Apply(net.ContentAsSelection())
 
-        Dim iPla As PNML.PNMLPlace
+        Dim newPlace As PNML.PNMLPlace
         Dim tpArc As PNML.PNMLTransPlaceArc
         Dim type As String
 
         Dim t As PNML.PNMLTransition
 
         ' Iterates a clone because t.Delete() removes transitions from net.trans inside the loop.
-        For Each t In DirectCast(net.trans.Clone(), PNML.Collections.PNMLTransitionSequence)
+        For Each t In net.trans.Clone()
 
-            iPla = New PNML.PNMLPlace(False, False, t.Center, PNML.PNMLRefOrPlace.DefaultSize, t.Container)
+            newPlace = New PNML.PNMLPlace(False, False, t.Center, PNML.PNMLRefOrPlace.DefaultSize, t.Container)
 
             For Each tpArc In t.ConnectingArcs
 
@@ -57,10 +57,10 @@ Public Class PNMLXor2And
 
                 ' The new place is case sensitive if any place it connects to is.
                 If tpArc.placeNode.MyPlace.IsCaseSensitive Then
-                    iPla.IsCaseSensitive = True
+                    newPlace.IsCaseSensitive = True
                 End If
 
-                PNML.Connecting.Connect(tpArc.placeNode, iPla, PNML.PNMLTransPlaceArc.OppositeFullType(type))
+                PNML.Connecting.Connect(tpArc.placeNode, newPlace, PNML.PNMLTransPlaceArc.OppositeFullType(type))
 
             Next tpArc
 

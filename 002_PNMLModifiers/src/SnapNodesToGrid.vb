@@ -168,18 +168,18 @@ Namespace PNMLModifiers
                         If Not (a.SupportPoints.Count = 1 AndAlso sel.Contains(a.targetNode)) Then 'otherwise the source adjacent point shouldn't change.
                             ' The point next to the source moves by the node's shift and is then
                             ' snapped again, so it stays on the grid.
-                            Dim spn As Point = a.SourceAdjacentPoint
-                            spn.Offset(shift.X, shift.Y)
-                            a.SourceAdjacentPoint = Grid.Snapped(spn)
+                            Dim adjacentPoint As Point = a.SourceAdjacentPoint
+                            adjacentPoint.Offset(shift.X, shift.Y)
+                            a.SourceAdjacentPoint = Grid.Snapped(adjacentPoint)
                         End If
                     End If
                     If a.targetNode Is node Then
                         If a.SupportPoints.Count = 1 AndAlso sel.Contains(a.sourceNode) Then Continue For 'the target point shouldn't change.
-                        Dim spn As Point = a.TargetAdjacentPoint
-                        spn.Offset(shift.X, shift.Y)
+                        Dim adjacentPoint As Point = a.TargetAdjacentPoint
+                        adjacentPoint.Offset(shift.X, shift.Y)
                         ' Likewise, the point next to the target follows the shift and is snapped
                         ' back onto the grid.
-                        a.TargetAdjacentPoint = Grid.Snapped(spn)
+                        a.TargetAdjacentPoint = Grid.Snapped(adjacentPoint)
                     End If
                 End If
             Next

@@ -289,8 +289,8 @@ Namespace PNMLModifiers.Collections
 					' Uniform pick at index Floor(r × Count): r = 0.5 with 3 items gives index 1.
 					' With zero or one item the generator is not called, so the sequence of draws
 					' depends on the size.
-					Dim aux As Integer = Convert.ToInt32(Math.Floor(gen.NextDouble * list.Count))
-					Return list(aux)
+					Dim index As Integer = Convert.ToInt32(Math.Floor(gen.NextDouble * list.Count))
+					Return list(index)
 			End Select
 		End Function
 		Public Function Contains(ByVal value As PNMLEmbedding) As Boolean Implements IPNMLEmbeddings.Contains

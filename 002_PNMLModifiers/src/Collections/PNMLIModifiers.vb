@@ -65,18 +65,18 @@ Namespace PNMLModifiers.Collections
 		End Property
 		''' <summary>
 		''' Weighted draw. Example: weights A=1 and B=3 in that enumeration order with r = 0.5 give
-		''' tog 2. After A the partial sum is 1, after B it is 4 ≥ 2, so B is chosen. Order follows
+		''' threshold 2. After A the partial sum is 1, after B it is 4 ≥ 2, so B is chosen. Order follows
 		''' the Hashtable, not insertion order. An empty set gives Nothing.
 		''' </summary>
 		Function Any(ByVal gen As IUniform01RandomGenerator) As IPNMLModifier Implements IPNMLIModifierWeightedSetReadOnly.Any
-			Dim tog As Double = gen.NextDouble * TotalWeight
+			Dim threshold As Double = gen.NextDouble * TotalWeight
 			Dim [partial] As Double = 0.0
 			Dim elem As IPNMLModifier
 			Dim enumerator As IPNMLIModifierEnumerator = GetEnumerator
 			Do While enumerator.MoveNext()
 				elem = enumerator.Current
 				[partial] += Weight(elem)
-				If [partial] >= tog Then Return elem
+				If [partial] >= threshold Then Return elem
 			Loop
 			Return Nothing
 		End Function
@@ -99,8 +99,8 @@ Namespace PNMLModifiers.Collections
 		Private Class IPNMLModifierEnumerator
 			Implements IPNMLIModifierEnumerator
 			Protected _uEnumerator As IEnumerator
-			Public Sub New(ByVal pb As PNMLIModifierWeightedSet)
-				_uEnumerator = DirectCast(pb._weights.GetEnumerator(), IEnumerator)
+			Public Sub New(ByVal weightedSet As PNMLIModifierWeightedSet)
+				_uEnumerator = weightedSet._weights.GetEnumerator()
 			End Sub
 
 			Overridable Function MoveNext() As Boolean Implements IPNMLIModifierEnumerator.MoveNext
@@ -114,8 +114,8 @@ Namespace PNMLModifiers.Collections
 			Public ReadOnly Property Current() As IPNMLModifier Implements IPNMLIModifierEnumerator.Current
 				Get
 					' The Hashtable yields DictionaryEntry pairs, and only the key is returned.
-					Dim mine As DictionaryEntry = CType(_uEnumerator.Current, DictionaryEntry)
-					Return DirectCast(mine.Key, IPNMLModifier)
+					Dim entry As DictionaryEntry = CType(_uEnumerator.Current, DictionaryEntry)
+					Return DirectCast(entry.Key, IPNMLModifier)
 				End Get
 
 			End Property
@@ -282,8 +282,8 @@ Namespace PNMLModifiers.Collections
 				Case Else
 					' Index is Floor(r × Count): r = 0.9 with 4 items gives 3. No draw is consumed
 					' for zero or one item.
-					Dim aux As Integer = Convert.ToInt32(Math.Floor(gen.NextDouble * list.Count))
-					Return list(aux)
+					Dim index As Integer = Convert.ToInt32(Math.Floor(gen.NextDouble * list.Count))
+					Return list(index)
 			End Select
 		End Function
 		Public Function Contains(ByVal value As IPNMLModifier) As Boolean Implements IPNMLIModifiers.Contains
