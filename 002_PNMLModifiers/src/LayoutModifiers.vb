@@ -254,22 +254,22 @@ Public Class PNML1DStretcher : Inherits PNMLHVAdjustment
         If Not sel.HasPosition Then Return False
         Dim bb As Rectangle = sel.BoundingBoxMargined
         If vertically Then
-            Dim mys As PNML.IPNMLSelectionRO
+            Dim others As PNML.IPNMLSelectionRO
             ' Compact limits the shifted elements to the column the margined box spans. Otherwise
             ' every other element of the net is considered.
             If m_compact Then
-                mys = sel.Net.ContentAsSelection _
+                others = sel.Net.ContentAsSelection _
                     .LeftOf(bb.Right) _
                     .RightOf(bb.Left) _
                     .Except(sel)
             Else
-                mys = sel.Net.ContentAsSelection _
+                others = sel.Net.ContentAsSelection _
                     .Except(sel)
             End If
             Dim changed As Boolean = False
             ' The other elements are split at the selection's centre Y, and everything not above
             ' counts as below. Each part moves as one block, so alignment within a part is kept.
-            Dim above As PNML.IPNMLSelection = mys.Above(sel.Center.Y)
+            Dim above As PNML.IPNMLSelection = others.Above(sel.Center.Y)
             If above.HasPosition Then
                 ' This is negative only when the upper part reaches into the margined box. For
                 ' example, bb.Top 100 and a bottom of 120 give -20, a move 20 up. A part that is
@@ -282,7 +282,7 @@ Public Class PNML1DStretcher : Inherits PNMLHVAdjustment
                     End If
                 End If
             End If
-            Dim below As PNML.IPNMLSelection = mys.Except(above)
+            Dim below As PNML.IPNMLSelection = others.Except(above)
             If below.HasPosition Then
                 ' Mirror of the case above: bb.Bottom 200 and a top of 180 give +20.
                 Dim moveDist As Integer = Math.Max(0, bb.Bottom - below.BoundingBox.Top)
@@ -295,20 +295,20 @@ Public Class PNML1DStretcher : Inherits PNMLHVAdjustment
             End If
             Return changed
         Else
-            Dim mys As PNML.IPNMLSelectionRO
+            Dim others As PNML.IPNMLSelectionRO
             ' Compact limits the shifted elements to the row band between bb.Top and bb.Bottom.
             If m_compact Then
-                mys = sel.Net.ContentAsSelection _
+                others = sel.Net.ContentAsSelection _
                     .Above(bb.Bottom) _
                     .Below(bb.Top) _
                     .Except(sel)
             Else
-                mys = sel.Net.ContentAsSelection _
+                others = sel.Net.ContentAsSelection _
                     .Except(sel)
             End If
             Dim changed As Boolean = False
             ' Same split as the vertical case, at the selection's centre X.
-            Dim left As PNML.IPNMLSelection = mys.LeftOf(sel.Center.X)
+            Dim left As PNML.IPNMLSelection = others.LeftOf(sel.Center.X)
             If left.HasPosition Then
                 Dim moveDist As Integer = Math.Min(0, bb.Left - left.BoundingBox.Right)
                 If moveDist <> 0 Then
@@ -318,7 +318,7 @@ Public Class PNML1DStretcher : Inherits PNMLHVAdjustment
                     End If
                 End If
             End If
-            Dim right As PNML.IPNMLSelection = mys.Except(left)
+            Dim right As PNML.IPNMLSelection = others.Except(left)
             If right.HasPosition Then
                 Dim moveDist As Integer = Math.Max(0, bb.Right - right.BoundingBox.Left)
                 If moveDist <> 0 Then
@@ -416,7 +416,7 @@ Public Class PNMLDistribute : Inherits PNMLHVAdjustment
         ' Nodes with equal centres form one group, and sorting makes them adjacent. thisEnd holds
         ' the group's smallest start and thisMaxEnd its largest end. A gap is the next group's
         ' smallest start minus the previous group's largest end.
-        Dim sPrevEnd As Integer = Integer.MinValue
+        Dim prevEnd As Integer = Integer.MinValue
         Dim prevCenter As Integer = Integer.MinValue
         Dim thisEnd As Integer = Integer.MaxValue
         Dim thisMaxEnd As Integer = Integer.MinValue
@@ -428,14 +428,14 @@ Public Class PNMLDistribute : Inherits PNMLHVAdjustment
                 thisEnd = Math.Min(nodeStart(n, vertically), thisEnd)
                 thisMaxEnd = Math.Max(nodeEnd(n, vertically), thisMaxEnd)
             Else
-                ' The first gap is stored only when the third group begins, because sPrevEnd is
+                ' The first gap is stored only when the third group begins, because prevEnd is
                 ' still Integer.MinValue when the second begins. The last gap is added after the
                 ' loop, giving one gap fewer than there are groups.
-                If sPrevEnd <> Integer.MinValue Then
+                If prevEnd <> Integer.MinValue Then
                     'new group; store gap, set prevEnd, prevCenter
-                    gaps.Add(thisEnd - sPrevEnd)
+                    gaps.Add(thisEnd - prevEnd)
                 End If
-                sPrevEnd = thisMaxEnd
+                prevEnd = thisMaxEnd
                 prevCenter = thisCenter
                 thisEnd = nodeStart(n, vertically)
                 thisMaxEnd = nodeEnd(n, vertically)
@@ -443,7 +443,7 @@ Public Class PNMLDistribute : Inherits PNMLHVAdjustment
         Next
         ' No gap yet means fewer than three distinct centres, so the spacing cannot be uneven.
         If gaps.Count < 1 Then Return False
-        gaps.Add(thisEnd - sPrevEnd)
+        gaps.Add(thisEnd - prevEnd)
         Dim gapSum As Double = 0
         Dim gap As Integer
         For Each gap In gaps

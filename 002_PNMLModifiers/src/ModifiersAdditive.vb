@@ -64,13 +64,13 @@ Public Class PNMLChangeToSubnet : Inherits PNMLModifier
         Dim tmpSel As IPNMLSelection = New PNMLSelection(sel.net)
         ' tmpSel is what gets copied onto the page, and sel is what gets deleted afterwards.
         tmpSel.AddRange(sel)
-        Dim pr1 As PNMLProcess = Nothing
-        Dim cntInt As Integer = 0
+        Dim firstProcess As PNMLProcess = Nothing
+        Dim processCounter As Integer = 0
         For Each n In sel.nodes
             If TypeOf n Is PNMLProcess Then
-                cntInt += 1
-                If pr1 Is Nothing Then
-                    pr1 = CType(n, PNMLProcess)
+                processCounter += 1
+                If firstProcess Is Nothing Then
+                    firstProcess = CType(n, PNMLProcess)
                 End If
                 ' Every arc of a selected process and both its ends go into the copy, even when
                 ' outside sel, so the process keeps its connections on the page.
@@ -86,14 +86,14 @@ Public Class PNMLChangeToSubnet : Inherits PNMLModifier
         ' The page is placed at the center of everything copied. With exactly one process it takes
         ' that process's center, name and description instead.
         Dim p As New PNMLPage(tmpSel.Center, PNMLNode.DefaultSize, sel.net)
-        If cntInt = 1 Then
+        If processCounter = 1 Then
             'With just one element we can put some simmetry
-            p.Center = pr1.Center
-            p.Name = pr1.Name
-            p.Description = pr1.Description
+            p.Center = firstProcess.Center
+            p.Name = firstProcess.Name
+            p.Description = firstProcess.Description
         End If
-        ' mapp maps each element of tmpSel to its copy on the page.
-        Dim mapp As IPNMLNetElementBijection = p.net.copyFrom(tmpSel)
+        ' map maps each element of tmpSel to its copy on the page.
+        Dim map As IPNMLNetElementBijection = p.net.copyFrom(tmpSel)
         For Each n In tmpSel.nodes
             If TypeOf n Is PNMLRefOrPlace Then
                 Dim rp As PNMLRefOrPlace = CType(n, PNMLRefOrPlace)
@@ -108,7 +108,7 @@ Public Class PNMLChangeToSubnet : Inherits PNMLModifier
                     '3-reference places connected to the outside
                     'we can avoid to create another reference place on the page to those places in case
                     'if the original place can be moved
-                    Dim np As PNMLRefOrPlace = CType(mapp.[Of](rp), PNMLRefOrPlace)
+                    Dim np As PNMLRefOrPlace = CType(map.[Of](rp), PNMLRefOrPlace)
                     'we can use the existing place to create a reference place (but to avoid loops not connected to and RP for the same place)
                     Dim nrp As New PNMLReferencePlace(np.Center, PNMLRefOrPlace.DefaultSize, rp, np.Container)
                     PNMLMergeNodes.Swallow(nrp, np)

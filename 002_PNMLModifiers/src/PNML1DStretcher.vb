@@ -29,14 +29,14 @@ Namespace PNMLModifiers
             If Not sel.HasPosition Then Return False
             Dim withMargin As Rectangle = sel.BoundingBoxMargined
             If vertically Then
-                Dim net As IPNMLSelectionRO
+                Dim others As IPNMLSelectionRO
                 If m_compact Then
-                    net = sel.Net.ContentAsSelection.LeftOf(withMargin.Right).RightOf(withMargin.Left).Except(sel)
+                    others = sel.Net.ContentAsSelection.LeftOf(withMargin.Right).RightOf(withMargin.Left).Except(sel)
                 Else
-                    net = sel.Net.ContentAsSelection.Except(sel)
+                    others = sel.Net.ContentAsSelection.Except(sel)
                 End If
                 Dim result As Boolean = False
-                Dim above As IPNMLSelection = net.Above(sel.Center.Y)
+                Dim above As IPNMLSelection = others.Above(sel.Center.Y)
                 If above.HasPosition Then
                     ' The value is never positive. For example, a margined top of 100 and a bottom
                     ' above of 120 move that group up by 20. Zero means it is already clear.
@@ -47,7 +47,7 @@ Namespace PNMLModifiers
                     End If
                 End If
                 ' Every element not counted as above is pushed down.
-                Dim below As IPNMLSelection = net.Except(above)
+                Dim below As IPNMLSelection = others.Except(above)
                 If below.HasPosition Then
                     Dim dy As Integer = Math.Max(0, withMargin.Bottom - below.BoundingBox.Top)
                     If dy <> 0 Then

@@ -19,14 +19,14 @@ Namespace PNMLModifiers
         ''' already aligned set is left alone.
         ''' </summary>
         Protected Overrides Function applies(ByVal sel As PNML.IPNMLSelectionRO) As Boolean
-            Dim coO As Integer
+            Dim coord As Integer
             Dim i As Integer = 0
             For Each node As PNMLNode In sel.Nodes
                 i += 1
                 If i = 1 Then
-                    coO = nodeCenter(node, Not vertically)
+                    coord = nodeCenter(node, Not vertically)
                 Else
-                    If coO <> nodeCenter(node, Not vertically) Then Return True
+                    If coord <> nodeCenter(node, Not vertically) Then Return True
                 End If
             Next
             Return False
@@ -35,21 +35,21 @@ Namespace PNMLModifiers
 
         Protected Overrides Sub apply(ByVal sel As PNML.IPNMLSelection)
             If Not applies(sel) Then Return
-            Dim resO As Double
+            Dim mean As Double
             Dim result As Integer
             Dim i As Integer = 0
             Dim nodes As IPNMLNodeEnumerable = sel.Nodes
             For Each node As PNMLNode In nodes
                 i += 1
-                Dim coO As Integer = nodeCenter(node, Not vertically)
-                ' Running mean: after i nodes resO is the mean of their centres. Centres 10, 20,
+                Dim coord As Integer = nodeCenter(node, Not vertically)
+                ' Running mean: after i nodes mean is the mean of their centres. Centres 10, 20,
                 ' 30 give 10, 15, 20.
-                resO *= (1.0 * i - 1) / CDbl(i)
-                resO += coO / CDbl(i)
+                mean *= (1.0 * i - 1) / CDbl(i)
+                mean += coord / CDbl(i)
             Next
             If i < 2 Then Return
             ' Convert.ToInt32 rounds halves to even: 12.5 becomes 12.
-            result = Convert.ToInt32(resO)
+            result = Convert.ToInt32(mean)
             For Each node As PNMLNode In nodes
                 If vertically Then
                     node.Center = New Point(result, node.cY)

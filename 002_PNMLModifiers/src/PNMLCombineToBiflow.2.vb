@@ -12,15 +12,15 @@ Public Class PNMLCombineToBiflow
 	''' </summary>
 	Protected Overrides Default ReadOnly Property applies(ByVal sel As IPNMLSelectionRO) As Boolean
 		Get
-			Dim NEM As New Dictionary(Of Object, PNMLTransPlaceArc)
+			Dim firstArc As New Dictionary(Of Object, PNMLTransPlaceArc)
 			For Each NE As PNMLNetElement In sel.Clone
 				If TypeOf NE Is PNMLTransPlaceArc Then
 					Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
 					Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-					If Not NEM.ContainsKey(ends) Then
-						NEM(ends) = arc
+					If Not firstArc.ContainsKey(ends) Then
+						firstArc(ends) = arc
 					Else
-						Dim arc2 As PNMLTransPlaceArc = NEM(ends)
+						Dim arc2 As PNMLTransPlaceArc = firstArc(ends)
 						If canSwallow(arc2, arc) Then Return True
 					End If
 				End If
@@ -28,16 +28,16 @@ Public Class PNMLCombineToBiflow
 		End Get
 	End Property
 	Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
-		Dim NEM As New Dictionary(Of Object, PNMLTransPlaceArc)
+		Dim firstArc As New Dictionary(Of Object, PNMLTransPlaceArc)
 		' Loops over a clone because arcs are removed from sel and deleted inside the loop.
 		For Each NE As PNMLNetElement In sel.Clone
 			If TypeOf NE Is PNMLTransPlaceArc Then
 				Dim arc As PNMLTransPlaceArc = DirectCast(NE, PNMLTransPlaceArc)
 				Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-				If Not NEM.ContainsKey(ends) Then
-					NEM(ends) = arc
+				If Not firstArc.ContainsKey(ends) Then
+					firstArc(ends) = arc
 				Else
-					Dim arc2 As PNMLTransPlaceArc = NEM(ends)
+					Dim arc2 As PNMLTransPlaceArc = firstArc(ends)
 					If canSwallow(arc2, arc) Then
 						' Removed from sel before swallow deletes it.
 						sel.Remove(arc)

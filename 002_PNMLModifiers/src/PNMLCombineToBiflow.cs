@@ -11,7 +11,7 @@ namespace PNMLModifiers
 	{
 		public override bool Applies( IPNMLSelectionRO sel )
 		{
-		    var tran2Arc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
+		    var firstArc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
 			foreach (PNMLNetElement ne in sel.Clone())
 			{
 				if (!(ne is PNMLTransPlaceArc)) continue;
@@ -19,10 +19,10 @@ namespace PNMLModifiers
 				// The first arc seen for each transition and place is the one that absorbs later
 				// matches.
 				var ends = System.Tuple.Create( tpa.transNode, tpa.placeNode );
-				if (!tran2Arc.ContainsKey( ends )) tran2Arc[ends] = tpa;
+				if (!firstArc.ContainsKey( ends )) firstArc[ends] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = tran2Arc[ends];
+    				PNMLTransPlaceArc arc = firstArc[ends];
 				    if (canSwallow(arc, tpa)) return true;
 				}
 			}
@@ -31,16 +31,16 @@ namespace PNMLModifiers
 		
 		public override void Apply (IPNMLSelection sel)
 		{
-		    var tran2Arc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
+		    var firstArc = new System.Collections.Generic.Dictionary<object, PNMLTransPlaceArc>();       
 			foreach (PNMLNetElement ne in sel.Clone())
 			{
 				if (!(ne is PNMLTransPlaceArc)) continue;
 				PNMLTransPlaceArc tpa = (PNMLTransPlaceArc)ne;
 				var ends = System.Tuple.Create( tpa.transNode, tpa.placeNode );
-				if (!tran2Arc.ContainsKey( ends )) tran2Arc[ends] = tpa;
+				if (!firstArc.ContainsKey( ends )) firstArc[ends] = tpa;
 				else
 				{
-    				PNMLTransPlaceArc arc = tran2Arc[ends];
+    				PNMLTransPlaceArc arc = firstArc[ends];
 				    if (canSwallow(arc, tpa))
 				    {
 				        // The absorbed arc leaves the selection before it is deleted, which is why

@@ -10,17 +10,17 @@ Namespace PNMLModifiers
     ''' same two nodes are compared only with the anchor, never with each other.
     ''' </summary>
     Protected Overrides Function applies(ByVal sel As IPNMLSelectionRO) As Boolean
-      Dim arcOfTrans = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
+      Dim firstArc = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
       ' A clone is iterated because apply removes arcs from the selection.
       For Each r In sel.Clone
         If TypeOf r Is PNMLTransPlaceArc Then
           Dim arc = DirectCast(r, PNMLTransPlaceArc)
           Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-          If Not arcOfTrans.ContainsKey(ends) Then
-            arcOfTrans(ends) = arc
+          If Not firstArc.ContainsKey(ends) Then
+            firstArc(ends) = arc
             Continue For
           End If
-          Dim arc1 = arcOfTrans(ends)
+          Dim arc1 = firstArc(ends)
           If canSwallow(arc1, arc) Then Return True
         End If
       Next
@@ -28,16 +28,16 @@ Namespace PNMLModifiers
     End Function
 
     Protected Overrides Sub apply(ByVal sel As IPNMLSelection)
-      Dim arcOfTrans = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
+      Dim firstArc = New Dictionary(Of Tuple(Of PNMLTransition, PNMLRefOrPlace), PNMLTransPlaceArc)
       For Each r In sel.Clone
         If TypeOf r Is PNMLTransPlaceArc Then
           Dim arc = DirectCast(r, PNMLTransPlaceArc)
           Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-          If Not arcOfTrans.ContainsKey(ends) Then
-            arcOfTrans(ends) = arc
+          If Not firstArc.ContainsKey(ends) Then
+            firstArc(ends) = arc
             Continue For
           End If
-          Dim arc1 = arcOfTrans(ends)
+          Dim arc1 = firstArc(ends)
           If canSwallow(arc1, arc) Then
             ' Removed from the selection before it is deleted.
             sel.Remove(arc)

@@ -43,8 +43,8 @@ Namespace PNMLModifiers
             ' An element that cannot be connected yields an empty selection in its container, so
             ' apply can add the result unconditionally.
             If canConnect(elem) = False Then Return New PNML.PNMLSelection(elem.Container)
-            Dim primer As PNML.PNMLNetElement = Primary()
-            If TypeOf elem Is PNML.PNMLNode = False OrElse TypeOf primer Is PNML.PNMLNode = False Then Return New PNML.PNMLSelection(elem.Container)
+            Dim objOfInterest As PNML.PNMLNetElement = Primary()
+            If TypeOf elem Is PNML.PNMLNode = False OrElse TypeOf objOfInterest Is PNML.PNMLNode = False Then Return New PNML.PNMLSelection(elem.Container)
             ' in the absense of tokens, it is undecidable if some specific place was already 'removed' from the net 
             ' by firing of a transition, if its proclane has no tokens.If places are removed, then they chan-
             'not be re-inserted in the net unless they were removed by firing. So use Undo!!!
@@ -58,7 +58,7 @@ Namespace PNMLModifiers
             'xor pages belong to the same process lane tend to ''merge'' when adjacent places are added (or cross).
 
 
-            Dim prim As PNML.PNMLNode = CType(primer, PNML.PNMLNode)
+            Dim prim As PNML.PNMLNode = CType(objOfInterest, PNML.PNMLNode)
             Dim e As PNML.PNMLNode = CType(elem, PNML.PNMLNode)
             Dim XorPages As New PNML.Collections.PNMLPages
             ' A place-XOR page at either end gets extra handling for each arc created to it.

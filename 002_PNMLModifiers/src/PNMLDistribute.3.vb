@@ -68,7 +68,7 @@ Public Class PNMLDistribute
             Return False
         End If
 
-        Dim GaPrevEnd As Integer = Integer.MinValue
+        Dim prevEnd As Integer = Integer.MinValue
         Dim prevNodeCenter As Integer = Integer.MinValue
 
         Dim currNodeSlotStart = Integer.MaxValue
@@ -89,10 +89,10 @@ Public Class PNMLDistribute
                 ' Each gap is recorded one slot late, because the current slot may still widen.
                 ' After the loop the list holds distinct centers minus two, so an empty list means
                 ' fewer than three slots.
-                If GaPrevEnd <> Integer.MinValue Then
-                    gaps.Add(currNodeSlotStart - GaPrevEnd)
+                If prevEnd <> Integer.MinValue Then
+                    gaps.Add(currNodeSlotStart - prevEnd)
                 End If
-                GaPrevEnd = currNodeSlotEnd
+                prevEnd = currNodeSlotEnd
                 prevNodeCenter = currNodeCenter
                 currNodeSlotStart = nodeStart(n, MyBase.vertically)
                 currNodeSlotEnd = nodeEnd(n, MyBase.vertically)
@@ -102,7 +102,7 @@ Public Class PNMLDistribute
             Return False
         End If
         ' Adds the gap before the last slot, which the loop never recorded.
-        gaps.Add(currNodeSlotStart - GaPrevEnd)
+        gaps.Add(currNodeSlotStart - prevEnd)
 
         Dim averageGap As Double = 0
         For Each iGap As Integer In gaps

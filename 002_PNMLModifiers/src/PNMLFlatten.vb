@@ -264,24 +264,24 @@ Namespace PNMLModifiers
             Dim rect As Rectangle = sel.BoundingBoxMargined
             Dim answer As Boolean
             Dim rest As IPNMLSelection
-            Dim stuff As IPNMLselectionRO
-            Dim autoStuff As IPNMLSelection
+            Dim others As IPNMLselectionRO
+            Dim otherSide As IPNMLSelection
             Dim s1, s2 As Integer
             If vertically Then
                 ' extend vertically.
                 '  s1: the distance to be shifted upwards
                 '  s2: the distance to be shifted downwards
                 If m_compact Then
-                    stuff = sel.Net.ContentAsSelection.LeftOf(rect.Right).RightOf(rect.Left).Except(sel)
+                    others = sel.Net.ContentAsSelection.LeftOf(rect.Right).RightOf(rect.Left).Except(sel)
                 Else
-                    stuff = sel.Net.ContentAsSelection.Except(sel)
+                    others = sel.Net.ContentAsSelection.Except(sel)
                 End If
                 answer = False
                 ' Content above the selection's centre moves up, the rest moves down, and each
                 ' side only moves outwards. Example: margined top 100 and bottom of the content
                 ' above at 130 give s1 = -30, a shift of 30 upwards; if that content already ends
                 ' above 100, s1 is 0.
-                rest = stuff.Above(sel.Center.Y)
+                rest = others.Above(sel.Center.Y)
                 If rest.HasPosition Then
                     s1 = Math.Min(0, rect.Top - rest.BoundingBox.Bottom)
                     If s1 <> 0 Then
@@ -291,12 +291,12 @@ Namespace PNMLModifiers
                 End If
                 ' Everything not moved up, including content beside the selection, is measured
                 ' against the bottom edge.
-                autoStuff = stuff.Except(rest)
-                If autoStuff.HasPosition Then
-                    s2 = Math.Max(0, rect.Bottom - autoStuff.BoundingBox.Top)
+                otherSide = others.Except(rest)
+                If otherSide.HasPosition Then
+                    s2 = Math.Max(0, rect.Bottom - otherSide.BoundingBox.Top)
                     If s2 <> 0 Then
                         answer = True
-                        If reallyDoIt Then autoStuff.Offset(New Point(0, s2))
+                        If reallyDoIt Then otherSide.Offset(New Point(0, s2))
                     End If
                 End If
             Else
@@ -304,14 +304,14 @@ Namespace PNMLModifiers
                 '  s1: the distance to be shifted to the left
                 '  s2: the distance to be shifted to the right
                 If m_compact Then
-                    stuff = sel.Net.ContentAsSelection.Above(rect.Bottom).Below(rect.Top).Except(sel)
+                    others = sel.Net.ContentAsSelection.Above(rect.Bottom).Below(rect.Top).Except(sel)
                 Else
-                    stuff = sel.Net.ContentAsSelection.Except(sel)
+                    others = sel.Net.ContentAsSelection.Except(sel)
                 End If
                 answer = False
                 ' Mirror of the vertical case: content left of the centre moves left, the rest
                 ' moves right.
-                rest = stuff.LeftOf(sel.Center.X)
+                rest = others.LeftOf(sel.Center.X)
                 If rest.HasPosition Then
                     s1 = Math.Min(0, rect.Left - rest.BoundingBox.Right)
                     If s1 <> 0 Then
@@ -319,12 +319,12 @@ Namespace PNMLModifiers
                         If reallyDoIt Then rest.Offset(New Point(s1, 0))
                     End If
                 End If
-                autoStuff = stuff.Except(rest)
-                If autoStuff.HasPosition Then
-                    s2 = Math.Max(0, rect.Right - autoStuff.BoundingBox.Left)
+                otherSide = others.Except(rest)
+                If otherSide.HasPosition Then
+                    s2 = Math.Max(0, rect.Right - otherSide.BoundingBox.Left)
                     If s2 <> 0 Then
                         answer = True
-                        If reallyDoIt Then autoStuff.Offset(New Point(s2, 0))
+                        If reallyDoIt Then otherSide.Offset(New Point(s2, 0))
                     End If
 
                 End If

@@ -277,15 +277,15 @@ Namespace PNMLModifiers
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
             ' Maps each transition and place to the first selected arc seen between them. Later
             ' arcs between the two are compared only with that first arc.
-            Dim t2p As New Dictionary(Of Object, PNMLTransPlaceArc)
+            Dim firstArc As New Dictionary(Of Object, PNMLTransPlaceArc)
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
                     Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-                    If Not t2p.ContainsKey(ends) Then
-                        t2p(ends) = arc
+                    If Not firstArc.ContainsKey(ends) Then
+                        firstArc(ends) = arc
                     Else
-                        Dim arc0 = t2p(ends)
+                        Dim arc0 = firstArc(ends)
                         If canSwallow(arc0, arc) Then Return True
                     End If
                 End If
@@ -293,15 +293,15 @@ Namespace PNMLModifiers
         End Function
 
         Protected Overrides Sub apply(sel As IPNMLSelection)
-            Dim t2p As New Dictionary(Of Object, PNMLTransPlaceArc)
+            Dim firstArc As New Dictionary(Of Object, PNMLTransPlaceArc)
             For Each elem As PNMLNetElement In sel.Clone()
                 If TypeOf elem Is PNMLTransPlaceArc Then
                     Dim arc = DirectCast(elem, PNMLTransPlaceArc)
                     Dim ends = Tuple.Create(arc.transNode, arc.placeNode)
-                    If Not t2p.ContainsKey(ends) Then
-                        t2p(ends) = arc
+                    If Not firstArc.ContainsKey(ends) Then
+                        firstArc(ends) = arc
                     Else
-                        Dim arc0 = t2p(ends)
+                        Dim arc0 = firstArc(ends)
                         If canSwallow(arc0, arc) Then
                             ' Removed from sel before swallow deletes it.
                             sel.Remove(arc)
