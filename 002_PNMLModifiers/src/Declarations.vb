@@ -1,5 +1,4 @@
 Imports PNML
-Imports PNML.POINTS
 Imports Drawing.HitTesting
 Imports Drawing
 Imports System.Drawing

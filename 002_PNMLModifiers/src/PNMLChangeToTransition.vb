@@ -130,8 +130,7 @@ Namespace PNMLModifiers
                     If _keepContent Then
                         sel.AddRange(flatten(page))
                     Else
-                        Dim trans As PNMLTransition = ConvertedToTransition(page)
-                        sel.Add(trans)
+                        sel.Add(ConvertedToTransition(page))
                     End If
                 End If
             Next

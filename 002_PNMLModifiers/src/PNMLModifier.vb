@@ -669,8 +669,7 @@ Namespace PNMLModifiers
                 Return
             End If
             'select at random one of the modifiers
-            Dim randomMod = lSelectedMods.Any(rndGen)
-            randomMod.Apply(sel)
+            lSelectedMods.Any(rndGen).Apply(sel)
         End Sub
 
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
@@ -956,8 +955,7 @@ Namespace PNMLModifiers
         Protected Overrides Function applies(sel As IPNMLSelectionRO) As Boolean
             'applicability of the argument modifier to the selection satisfying
             'criterion is tested
-            Dim tSel = sel.OnlyRW(criterion)
-            Return modifier.Applies(tSel)
+            Return modifier.Applies(sel.OnlyRW(criterion))
         End Function
 
         Protected Overrides Sub apply(sel As IPNMLSelection)

@@ -1,10 +1,7 @@
 Imports PNML
-Imports PNML.Common
 Imports PNML.Collections
-Imports PNML.Collections.Common
 Imports System.Drawing
 Imports PNML.Connecting
-Imports PNML.DrawingLayout.Common
 
 Namespace PNMLModifiers
 Public Class PNMLPlace2Xor

@@ -1,5 +1,4 @@
 Imports PNML
-Imports PNML.POINTS
 
 Namespace PNMLModifiers
   Public Class PNMLRemoveSupportPoint
